@@ -61,7 +61,7 @@ Public Class DatabaseManager
     ''' never share a transaction.
     ''' </summary>
     Public Shared Function ExecuteScalar(sql As String,
-                                         Optional params() As SqlParameter = Nothing) As Object
+                                         ParamArray params() As SqlParameter) As Object
         Using cn = GetConnection()
             cn.Open()
             Using cmd = New SqlCommand(sql, cn)
@@ -75,7 +75,7 @@ Public Class DatabaseManager
     End Function
 
     Public Shared Function ExecuteNonQuery(sql As String,
-                                            Optional params() As SqlParameter = Nothing) As Integer
+                                            ParamArray params() As SqlParameter) As Integer
         Using cn = GetConnection()
             cn.Open()
             Using cmd = New SqlCommand(sql, cn)
@@ -86,7 +86,7 @@ Public Class DatabaseManager
     End Function
 
     Public Shared Function ExecuteQuery(sql As String,
-                                         Optional params() As SqlParameter = Nothing) As DataTable
+                                         ParamArray params() As SqlParameter) As DataTable
         ' Fill loads every row into memory. An empty result gives a table with its columns and no
         ' rows.
         Dim dt = New DataTable()

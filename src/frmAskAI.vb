@@ -233,7 +233,7 @@ Public Class frmAskAI
             """messages"": [{""role"": ""user"", ""content"": " & HttpUtility.JavaScriptStringEncode(question, True) & "}]" &
             "}"
 
-        Dim request = New HttpRequestMessage(HttpMethod.Post, API_URL)
+        Dim request = New HttpRequestMessage(HttpMethod.Post, My.Settings.AnthropicAPIUrl)
         request.Headers.Add("x-api-key", APIKey)
         request.Headers.Add("anthropic-version", "2023-06-01")
         request.Content = New StringContent(requestJson, System.Text.Encoding.UTF8, "application/json")

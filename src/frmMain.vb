@@ -12,10 +12,14 @@ Public Class frmMain
     Private _pollIntervalMs As Integer = 30000
     Private _activeChildForm As Form = Nothing
     Private _licence As LicenceInfo = Nothing
+    Private _loadStarted As Boolean = False
 
 #Region "Initialisation"
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' Mono raises Load again when the ShowInTaskbar toggles recreate the handle.
+        If _loadStarted Then Exit Sub
+        _loadStarted = True
         ' Hide main window until splash closes cleanly
         ShowInTaskbar = False
         ' Toggling ShowInTaskbar makes Windows Forms recreate the window handle, which refreshes

@@ -33,6 +33,14 @@ Public Module TestEnv
         DatabaseManager.SaveSetting("PollIntervalSeconds", "30")
     End Sub
 
+    ''' <summary>Points the WMI stand-in at a fresh copy of the example lab; returns its path.</summary>
+    Public Function UseLabCopy() As String
+        Dim lab = Path.Combine(Path.GetTempPath(), "hyperv-lab-" & Guid.NewGuid().ToString("N") & ".xml")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lab.xml"), lab)
+        Environment.SetEnvironmentVariable("HYPERV_LAB", lab)
+        Return lab
+    End Function
+
     ''' <summary>Calls a (private) method of obj by name.</summary>
     Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
         Dim m = obj.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or
@@ -102,6 +110,13 @@ Public Module TestEnv
     End Function
 
     Private _main As frmMain
+
+    ''' <summary>The frmMain that hosts the page OpenPage opened last.</summary>
+    Public ReadOnly Property Host As frmMain
+        Get
+            Return _main
+        End Get
+    End Property
 
     ''' <summary>
     ''' Opens a page the way the sidebar does, in a shown frmMain. Tests begin behind the licence

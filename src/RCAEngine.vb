@@ -557,11 +557,13 @@ Public Class RCAEngine
 
             ' The CAST makes AVG an integer average, so a 9.6 average reads as 9. The window runs
             ' from seven days ago to one day ago relative to now, not to alertTime.
-            Dim baselineVMCount = CInt(If(DatabaseManager.ExecuteScalar(
+            Dim baselineAvg = DatabaseManager.ExecuteScalar(
                 "SELECT AVG(CAST(VMCount AS INT)) FROM NodeMetricsHistory " &
                 "WHERE ClusterID = @c AND NodeName = @n " &
                 "AND RecordedAt BETWEEN DATEADD(day, -7, GETDATE()) AND DATEADD(day, -1, GETDATE())",
-                New SqlParameter() {New SqlParameter("@c", clusterID), New SqlParameter("@n", ownerNode)}), 0))
+                New SqlParameter() {New SqlParameter("@c", clusterID), New SqlParameter("@n", ownerNode)})
+            ' AVG over no rows is NULL, which reads as a baseline of 0.
+            Dim baselineVMCount = If(IsDBNull(baselineAvg), 0, CInt(If(baselineAvg, 0)))
 
             timeline.Add(New RCATimelineEntry With {
                 .EntryTime = alertTime,

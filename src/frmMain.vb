@@ -224,8 +224,8 @@ Public Class frmMain
         ' An unknown tag matches no case and loads nothing.
         If form IsNot Nothing Then
             LoadChildForm(form)
-            ' "VMMovement" becomes "VM Movement" here.
-            lblPageTitle.Text = tag.Replace("VM", "VM ").Trim()
+            ' "VMMovement" becomes "VM Movement" here; "VMs" stays whole.
+            lblPageTitle.Text = tag.Replace("VMM", "VM M").Trim()
         End If
     End Sub
 

@@ -499,7 +499,7 @@ Public Class frmReports
         ' Errors are swallowed. If one happens after the Clear below, the panel is left empty or
         ' partly filled.
         Try
-            Dim row As DataRow = _currentData.Rows(dgv.SelectedRows(0).Index)
+            Dim row As DataRow = DirectCast(dgv.SelectedRows(0).DataBoundItem, DataRowView).Row
             pnlRCADetail.Controls.Clear()
             Dim lbl1 As New Label()
             lbl1.Text = row("Headline").ToString()

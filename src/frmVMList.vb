@@ -201,7 +201,7 @@ Public Class frmVMList
                     seen, row("VMGUID").ToString())
                 ' The tag keeps raw values for painting and actions. An unknown node is stored as
                 ' an empty string so the actions' node checks can catch it. ClusterID is the
-                ' current filter, so it is 0 under "All Clusters".
+                ' current filter, so it is 0 under "All Clusters"; Migrate looks up the VM's own.
                 dgvVMs.Rows(idx).Tag = New VMRowData() With {
                     .State = vmState, .CPUPct = cpu, .MemGB = mem,
                     .NodeName = If(nds = "—", "", nds),
@@ -502,9 +502,10 @@ Public Class frmVMList
 
     Private Sub DoMigrate(vm As VMRowData)
         If vm Is Nothing Then MsgBox("Select a VM first.", vbExclamation, "Hyper-V This!") : Return
-        ' ClusterID comes from the row, so it is 0 when the list shows all clusters. The grid
-        ' reloads only when the dialog returns OK.
-        Using f As New frmMigrate(vm.VMGUID, vm.VMName, vm.NodeName, vm.ClusterID)
+        ' The row's ClusterID is the list's filter (0 under all clusters), so the VM's own cluster
+        ' is looked up. The grid reloads only when the dialog returns OK.
+        Using f As New frmMigrate(vm.VMGUID, vm.VMName, vm.NodeName, CInt(DatabaseManager.ExecuteScalar(
+            "SELECT ClusterID FROM VirtualMachines WHERE VMGUID = @g", New SqlClient.SqlParameter("@g", vm.VMGUID))))
             If f.ShowDialog(Me) = DialogResult.OK Then
                 System.Threading.Thread.Sleep(1000) : LoadVMGrid()
             End If

@@ -105,13 +105,8 @@ Public Class PollingEngine
                     ' label, e.g. node "n1" in "clus.a.b" becomes "n1.a.b".
                     DatabaseManager.UpsertNode(clusterID, nodeName, nodeName & "." & StringExtensions.Join(fqdn.Split(".".ToCharArray()).Skip(1), "."),
                                                state, cpu, memGB, memUsed, memPct, uptime, osVer)
-
-                    ' Only a mapped "Down" raises an alert, and InsertAlert is called on every
-                    ' poll that sees the node down.
-                    If state = "Down" Then
-                        DatabaseManager.InsertAlert(clusterID, "Critical", "NodeDown", nodeName,
-                                                   $"Node '{nodeName}' is DOWN.")
-                    End If
+                    ' A mapped "Down" is alerted (and e-mailed) by SmartAlertEngine.CheckNodeDown,
+                    ' at most once in 30 minutes.
                 Next
             End Using
         Catch ex As Exception

@@ -19,6 +19,9 @@ if [ -f stubs/AnthropicApi/bin/Debug/net48/AnthropicApi.exe ]; then
   mono stubs/AnthropicApi/bin/Debug/net48/AnthropicApi.exe 18080 > "$work/ai.log" 2>&1 & pids+=($!)
   waitport 18080
 fi
+export HYPERV_SMTP_LOG=$work/mail.log
+/usr/bin/python3 -u -m aiosmtpd -n -l 127.0.0.1:8025 > "$HYPERV_SMTP_LOG" 2>&1 & pids+=($!)
+waitport 8025
 export HYPERV_SQL="Server=127.0.0.1,14330;Database=HyperVThis;User Id=sa;Password=test;"
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 xvfb-run -a -s "-screen 0 1280x1024x24" \

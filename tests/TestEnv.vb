@@ -72,10 +72,11 @@ Public Module TestEnv
     End Function
 
     ''' <summary>
-    ''' Runs action while closing every message box it raises; returns their texts. Other modal
-    ''' forms are handed to onDialog once (which must close them).
+    ''' Runs action while answering every message box it raises (Cancel unless told); returns their
+    ''' texts. Other modal forms are handed to onDialog once (which must close them).
     ''' </summary>
-    Public Function Dialogs(action As Action, Optional onDialog As Action(Of Form) = Nothing) As List(Of String)
+    Public Function Dialogs(action As Action, Optional onDialog As Action(Of Form) = Nothing,
+                            Optional answer As DialogResult = DialogResult.Cancel) As List(Of String)
         Dim texts As New List(Of String)
         Dim seen As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 100}
@@ -84,7 +85,7 @@ Public Module TestEnv
                 For Each f In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.GetType().Name = "MessageBoxForm" Then
                         texts.Add(MessageText(f))
-                        f.Close()
+                        f.DialogResult = answer
                     ElseIf f.Modal AndAlso seen.Add(f) AndAlso onDialog IsNot Nothing Then
                         onDialog(f)
                     End If

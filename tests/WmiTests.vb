@@ -62,21 +62,7 @@ Public Class WmiTests
 
     ''' <summary>Runs action answering Yes to its message boxes and OK to other dialogs; returns the messages.</summary>
     Private Function Confirm(action As Action) As List(Of String)
-        Dim texts As New List(Of String), seen As New HashSet(Of Form)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick,
-                Sub()
-                    For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal AndAlso seen.Add(x)).ToList()
-                        Dim box = f.GetType().Name = "MessageBoxForm"
-                        If box Then texts.Add(CStr(f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).First(
-                            Function(fi) fi.FieldType Is GetType(String) AndAlso fi.Name.Contains("text")).GetValue(f)))
-                        f.DialogResult = If(box, DialogResult.Yes, DialogResult.OK)
-                    Next
-                End Sub
-            t.Start()
-            action()
-        End Using
-        Return texts
+        Return Dialogs(action, Sub(f) f.DialogResult = DialogResult.OK, DialogResult.Yes)
     End Function
 
     <Fact>

@@ -57,20 +57,14 @@ Public Class EmailTests
 
     <Fact>
     Public Sub NodeDownSendsOneEmailNamingTheNodeAndItsVMs()
-        ResetDatabase()
         UseMailServer()
         AppSettings.EmailAlertsEnabled = True
-        Dim lab = UseLabCopy()
         Try
-            DatabaseManager.InsertCluster("HVLAB", "hvlab.lab.local", "")
-            Dim engine As New PollingEngine()
-            engine.PollAllClusters()
-            Dim doc = XDocument.Load(lab)
-            doc.Descendants("Node").Single(Function(n) n.@Name = "HV01").@State = "Down"
-            doc.Save(lab)
+            LabCluster()
+            EditLab(Sub(x) x.Descendants("Node").Single(Function(n) n.@Name = "HV01").@State = "Down")
             Dim before = Messages().Count
-            engine.PollAllClusters()
-            engine.PollAllClusters()
+            Poll()
+            Poll()
             Dim sent = Messages().Skip(before).Where(Function(m) m.Item1.Contains("Node Down")).ToList()
             Assert.Single(sent)
             Assert.Contains("HV01", sent(0).Item2)

@@ -13,18 +13,20 @@ Public Class LicenceTests
         End Try
     End Sub
 
+    ''' <summary>Without a valid licence every gated check refuses.</summary>
+    Private Sub AssertRefused()
+        Dim lic = LicenceManager.LoadLicence()
+        Assert.False(lic.IsValid)
+        Assert.Equal("Unlicensed", lic.LicenceType)
+        Assert.Equal(0, lic.MaxClusters)
+        Assert.False(LicenceManager.IsReportsAllowed())
+        Assert.False(LicenceManager.IsVMMovementAllowed())
+        Assert.False(LicenceManager.CanAddCluster(0))
+    End Sub
+
     <Fact>
     Public Sub RefusesWithoutLicenceFile()
-        WithLicenceFile(Nothing,
-            Sub()
-                Dim lic = LicenceManager.LoadLicence()
-                Assert.False(lic.IsValid)
-                Assert.Equal("Unlicensed", lic.LicenceType)
-                Assert.Equal(0, lic.MaxClusters)
-                Assert.False(LicenceManager.IsReportsAllowed())
-                Assert.False(LicenceManager.IsVMMovementAllowed())
-                Assert.False(LicenceManager.CanAddCluster(0))
-            End Sub)
+        WithLicenceFile(Nothing, AddressOf AssertRefused)
     End Sub
 
     <Fact>
@@ -33,13 +35,7 @@ Public Class LicenceTests
         Dim forged = "<Licence><Type>Enterprise</Type><MaxClusters>99</MaxClusters>" &
                      "<Expiry>2099-12-31</Expiry><Customer>Someone</Customer>" &
                      "<Signature>" & Convert.ToBase64String(New Byte(255) {}) & "</Signature></Licence>"
-        WithLicenceFile(forged,
-            Sub()
-                Assert.False(LicenceManager.LoadLicence().IsValid)
-                Assert.False(LicenceManager.IsReportsAllowed())
-                Assert.False(LicenceManager.IsVMMovementAllowed())
-                Assert.False(LicenceManager.CanAddCluster(0))
-            End Sub)
+        WithLicenceFile(forged, AddressOf AssertRefused)
     End Sub
 
     <Fact>

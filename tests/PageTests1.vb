@@ -6,24 +6,13 @@ Imports System.Xml.Linq
 ''' </summary>
 Public Class PageTests1
 
-    Private ReadOnly _lab As String = UseLabCopy()
-
     Public Sub New()
-        ResetDatabase()
-        frmMain.SelectedClusterID = 0
-        DatabaseManager.InsertCluster("HVLAB", "hvlab.lab.local", "")
-        Poll()
-    End Sub
-
-    Private Sub Poll()
-        Call New PollingEngine().PollAllClusters()
+        LabCluster()
     End Sub
 
     ''' <summary>Changes the lab, then polls.</summary>
     Private Sub Lab(change As Action(Of XElement))
-        Dim x = XElement.Load(_lab)
-        change(x)
-        x.Save(_lab)
+        EditLab(change)
         Poll()
     End Sub
 

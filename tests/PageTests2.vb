@@ -10,15 +10,11 @@ Imports System.Xml.Linq
 Public Class PageTests2
     Implements IDisposable
 
-    Private ReadOnly _lab As String = UseLabCopy()
     Private ReadOnly _dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "hyperv-export-" & Guid.NewGuid().ToString("N"))).FullName
     Private ReadOnly _cid As Integer
 
     Public Sub New()
-        ResetDatabase()
-        frmMain.SelectedClusterID = 0
-        _cid = DatabaseManager.InsertCluster("HVLAB", "hvlab.lab.local", "")
-        Poll()
+        _cid = LabCluster()
         Lab(Sub(x)
                 Dim web = x...<VM>.Single(Function(v) v.@Name = "WEB01")
                 web.Remove()
@@ -28,18 +24,12 @@ Public Class PageTests2
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(_dir, True)
-        File.Delete(_lab)
-    End Sub
-
-    Private Sub Poll()
-        Call New PollingEngine().PollAllClusters()
+        File.Delete(LabPath)
     End Sub
 
     ''' <summary>Changes the lab, then polls.</summary>
     Private Sub Lab(change As Action(Of XElement))
-        Dim x = XElement.Load(_lab)
-        change(x)
-        x.Save(_lab)
+        EditLab(change)
         Poll()
     End Sub
 

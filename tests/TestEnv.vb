@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Xml.Linq
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -40,6 +41,30 @@ Public Module TestEnv
         Environment.SetEnvironmentVariable("HYPERV_LAB", lab)
         Return lab
     End Function
+
+    ''' <summary>The lab copy that LabCluster made.</summary>
+    Public Property LabPath As String
+
+    ''' <summary>A fresh database holding the example lab's cluster HVLAB, polled once; returns its ID.</summary>
+    Public Function LabCluster() As Integer
+        ResetDatabase()
+        frmMain.SelectedClusterID = 0
+        LabPath = UseLabCopy()
+        Dim c = DatabaseManager.InsertCluster("HVLAB", "hvlab.lab.local", "")
+        Poll()
+        Return c
+    End Function
+
+    Public Sub Poll()
+        Call New PollingEngine().PollAllClusters()
+    End Sub
+
+    ''' <summary>Changes the lab file, as what happens on the cluster would.</summary>
+    Public Sub EditLab(change As Action(Of XElement))
+        Dim x = XElement.Load(LabPath)
+        change(x)
+        x.Save(LabPath)
+    End Sub
 
     ''' <summary>Calls a (private) method of obj by name.</summary>
     Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object

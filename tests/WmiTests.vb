@@ -11,36 +11,15 @@ Imports System.Data.SqlClient
 Public Class WmiTests
     Implements IDisposable
 
-    Private ReadOnly _lab As String = Path.GetTempFileName()
-    Private ReadOnly _oldLab As String = Environment.GetEnvironmentVariable("HYPERV_LAB")
-    Private ReadOnly _cid As Integer
-
-    Public Sub New()
-        File.Copy(Path.Combine(Path.GetDirectoryName(GetType(PollingEngine).Assembly.Location), "lab.xml"), _lab, True)
-        Environment.SetEnvironmentVariable("HYPERV_LAB", _lab)
-        ResetDatabase()
-        _cid = DatabaseManager.InsertCluster("HVLAB", "hvlab.lab.local", "")
-        Poll()
-    End Sub
+    Private ReadOnly _cid As Integer = LabCluster()
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("HYPERV_LAB", _oldLab)
-        File.Delete(_lab)
-    End Sub
-
-    Private Sub Poll()
-        Call New PollingEngine().PollAllClusters()
+        File.Delete(LabPath)
     End Sub
 
     Private Function LabVM(name As String) As XElement
-        Return XElement.Load(_lab).Descendants("VM").Single(Function(v) v.@Name = name)
+        Return XElement.Load(LabPath).Descendants("VM").Single(Function(v) v.@Name = name)
     End Function
-
-    Private Sub EditLab(change As Action(Of XElement))
-        Dim x = XElement.Load(_lab)
-        change(x)
-        x.Save(_lab)
-    End Sub
 
     Private Function Db(sql As String) As String
         Return CStr(DatabaseManager.ExecuteScalar(sql))
@@ -142,7 +121,7 @@ Public Class WmiTests
         Dim grid = Ctl(Of DataGridView)(page, "_nodeGrid")
         SelectRow(grid, "colName", "HV01")
         Confirm(Sub() Click(page, "btnPauseNode_Click"))
-        Assert.Equal("Paused", XElement.Load(_lab).Descendants("Node").Single(Function(n) n.@Name = "HV01").@State)
+        Assert.Equal("Paused", XElement.Load(LabPath).Descendants("Node").Single(Function(n) n.@Name = "HV01").@State)
         Poll() : CType(page, IRefreshable).RefreshData()
         Assert.Equal("Paused", CStr(SelectRow(grid, "colName", "HV01").Cells("colStatus").Value))
         Confirm(Sub() Click(page, "btnResumeNode_Click"))
@@ -156,7 +135,7 @@ Public Class WmiTests
         Dim page = OpenPage("Nodes")
         SelectRow(Ctl(Of DataGridView)(page, "_nodeGrid"), "colName", "HV02")
         Assert.Contains(Confirm(Sub() Click(page, "btnEvacuate_Click")), Function(t) t.Contains("Evacuation initiated for 2 VM(s)"))
-        Assert.Equal({"APP01"}, XElement.Load(_lab).Descendants("Node").Single(Function(n) n.@Name = "HV02").Elements("VM").Select(Function(v) v.@Name))
+        Assert.Equal({"APP01"}, XElement.Load(LabPath).Descendants("Node").Single(Function(n) n.@Name = "HV02").Elements("VM").Select(Function(v) v.@Name))
         Poll()
         Assert.Equal("0", Db("SELECT COUNT(*) FROM VirtualMachines WHERE CurrentNodeName = 'HV02' AND State = 'Running'"))
         Assert.Equal("2", Db("SELECT COUNT(*) FROM VMMovementLog WHERE SourceNodeName = 'HV02'"))

@@ -19,9 +19,7 @@ Public Class PageTests1
     ''' <summary>WEB01 moves from HV02 to HV01, HV03 goes down and CSV-Data fills up to 30 GB free.</summary>
     Private Sub Events()
         Lab(Sub(x)
-                Dim web = x...<VM>.Single(Function(v) v.@Name = "WEB01")
-                web.Remove()
-                x...<Node>.Single(Function(n) n.@Name = "HV01").Add(web)
+                MoveVM(x, "WEB01", "HV01")
                 x...<Node>.Single(Function(n) n.@Name = "HV03").@State = "Down"
                 x...<Volume>.Single(Function(v) v.@FriendlyName = "CSV-Data").@FreeGB = "30"
             End Sub)
@@ -140,11 +138,7 @@ Public Class PageTests1
         mig.Controls.OfType(Of Button)().Single().PerformClick()
         Assert.Null(card("VM 'WEB01'"))
         Assert.Equal("1", Db("SELECT COUNT(*) FROM RCAFindings WHERE EntityName = 'WEB01' AND IsAcknowledged = 1"))
-        Lab(Sub(x)
-                Dim web = x...<VM>.Single(Function(v) v.@Name = "WEB02")
-                web.Remove()
-                x...<Node>.Single(Function(n) n.@Name = "HV01").Add(web)
-            End Sub)
+        Lab(Sub(x) MoveVM(x, "WEB02", "HV01"))
         button("Analyse").PerformClick()
         Assert.NotNull(card("VM 'WEB02' moved: HV02 → HV01"))
         button("Acknowledge All").PerformClick()

@@ -15,11 +15,7 @@ Public Class PageTests2
 
     Public Sub New()
         _cid = LabCluster()
-        Lab(Sub(x)
-                Dim web = x...<VM>.Single(Function(v) v.@Name = "WEB01")
-                web.Remove()
-                x...<Node>.Single(Function(n) n.@Name = "HV01").Add(web)
-            End Sub)
+        Lab(Sub(x) MoveVM(x, "WEB01", "HV01"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

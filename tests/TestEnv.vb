@@ -66,6 +66,13 @@ Public Module TestEnv
         x.Save(LabPath)
     End Sub
 
+    ''' <summary>Moves a VM to another node of the lab, as the cluster would.</summary>
+    Public Sub MoveVM(lab As XElement, vm As String, node As String)
+        Dim v = lab...<VM>.Single(Function(e) e.@Name = vm)
+        v.Remove()
+        lab...<Node>.Single(Function(n) n.@Name = node).Add(v)
+    End Sub
+
     ''' <summary>Calls a (private) method of obj by name.</summary>
     Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
         Dim m = obj.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or

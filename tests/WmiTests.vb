@@ -66,9 +66,7 @@ Public Class WmiTests
     <Fact>
     Public Sub PollLogsMoveAndAlertsDownNodeAndOfflineVolume()
         EditLab(Sub(x)
-                    Dim web = x.Descendants("VM").Single(Function(v) v.@Name = "WEB01")
-                    web.Remove()
-                    x.Descendants("Node").Single(Function(n) n.@Name = "HV01").Add(web)
+                    MoveVM(x, "WEB01", "HV01")
                     x.Descendants("Node").Single(Function(n) n.@Name = "HV03").@State = "Down"
                     x.Descendants("Volume").Single(Function(v) v.@FriendlyName = "CSV-Data").@State = "Offline"
                 End Sub)

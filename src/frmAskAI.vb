@@ -7,7 +7,6 @@ Public Class frmAskAI
     Private Shared ReadOnly _http As New HttpClient()
     Private _isRunning As Boolean = False
 
-    Private Const API_URL As String = "https://api.anthropic.com/v1/messages"
     Private Const MODEL As String = "claude-sonnet-4-20250514"
 
     Private ReadOnly Property APIKey As String

@@ -3,13 +3,14 @@ Namespace My
     Partial Friend NotInheritable Class MySettings
 
         ''' <summary>
-        ''' Mono writes a setting that still holds its default as a blank value, so the default is
-        ''' lost after the first Save. Setting each such value explicitly keeps it.
+        ''' Mono raises no SettingsSaving and writes a setting that was never set as a blank value,
+        ''' so its default is lost after the first Save. Setting each value before saving keeps it.
         ''' </summary>
-        Private Sub MySettings_SettingsSaving(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.SettingsSaving
-            For Each v As System.Configuration.SettingsPropertyValue In PropertyValues
-                If v.UsingDefaultValue Then Me(v.Name) = v.PropertyValue
+        Public Overrides Sub Save()
+            For Each p As System.Configuration.SettingsProperty In Properties
+                Me(p.Name) = Me(p.Name)
             Next
+            MyBase.Save()
         End Sub
 
     End Class

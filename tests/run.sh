@@ -18,6 +18,7 @@ export HYPERV_SMTP_LOG=$work/mail.log
 waitport 14330; waitport 18080; waitport 8025
 export HYPERV_SQL="Server=127.0.0.1,14330;Database=HyperVThis;User Id=sa;Password=test;"
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
-xvfb-run -a -s "-screen 0 1280x1024x24" \
+# -noreset: the settings test's program starts close their displays, and Xvfb refuses connections while it resets.
+xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" \
   mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
   tests/bin/Debug/net48/HyperVThis11.Tests.dll -parallel none -noshadow "$@"

@@ -430,7 +430,7 @@ Public Class PollingEngine
         Select Case state
             Case 2 : Return "Running"
             Case 3 : Return "Stopped"
-            Case 4 : Return "Paused"
+            Case 4 : Return "Stopping"
             Case 6 : Return "Offline"
             Case 9 : Return "Paused"
             Case 10 : Return "Starting"

@@ -215,6 +215,12 @@ Public Class frmClusterNodes
         BuildGridColumns()
         AddHandler _nodeGrid.CellPainting, AddressOf NodeGrid_CellPainting
         AddHandler _nodeGrid.CellDoubleClick, AddressOf NodeGrid_DoubleClick
+        ' A right-click selects its row, so the context menu acts on the row clicked.
+        AddHandler _nodeGrid.CellMouseDown, Sub(s, ev)
+                                                If ev.Button = MouseButtons.Right AndAlso ev.RowIndex >= 0 Then
+                                                    _nodeGrid.ClearSelection() : _nodeGrid.Rows(ev.RowIndex).Selected = True
+                                                End If
+                                            End Sub
 
         ' The Fill control is added first and the header last. Docking places later-added Top
         ' panels above earlier ones, giving header, legend and toolbar, with the grid in the
@@ -475,12 +481,11 @@ Public Class frmClusterNodes
             Case "colStatus"
                 Dim sc = GetStateColor(nd.State)
                 Dim stateText = nd.State
-                Using textBrush As New SolidBrush(sc)
-                    Dim fmt As New StringFormat() With {
+                Using textBrush As New SolidBrush(sc), f As New Font("Segoe UI", 8.5, FontStyle.Bold), fmt As New StringFormat() With {
                         .Alignment = StringAlignment.Near,
                         .LineAlignment = StringAlignment.Center
                     }
-                    g.DrawString(stateText, New Font("Segoe UI", 8.5, FontStyle.Bold), textBrush,
+                    g.DrawString(stateText, f, textBrush,
                         New RectangleF(e.CellBounds.X + 8, e.CellBounds.Y,
                                        e.CellBounds.Width - 8, e.CellBounds.Height), fmt)
                 End Using
@@ -501,12 +506,11 @@ Public Class frmClusterNodes
         Dim fillW = CInt(barW * Math.Min(pct, 100) / 100.0)
 
         ' Text
-        Using br As New SolidBrush(Color.White)
-            Dim fmt As New StringFormat() With {
+        Using br As New SolidBrush(Color.White), f As New Font("Segoe UI", 8.5), fmt As New StringFormat() With {
                 .Alignment = StringAlignment.Near,
                 .LineAlignment = StringAlignment.Near
             }
-            g.DrawString(text, New Font("Segoe UI", 8.5), br,
+            g.DrawString(text, f, br,
                 New RectangleF(CInt(barX), bounds.Top + 8, CInt(barW), 20), fmt)
         End Using
 
@@ -594,8 +598,8 @@ Public Class frmClusterNodes
     Private Sub ContextMenu_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim mi = TryCast(sender, ToolStripMenuItem)
         If mi Is Nothing Then Return
-        ' These actions work on the selected row. A right-click in a DataGridView does not change
-        ' the selection on its own.
+        ' These actions work on the selected row, which the right-click that opened the menu
+        ' selected.
         Select Case mi.Tag?.ToString()
             Case "Evacuate" : btnEvacuate_Click(sender, e)
             Case "Pause" : btnPauseNode_Click(sender, e)
@@ -638,14 +642,23 @@ Public Class frmClusterNodes
             ' Migration goes through the cluster name below.
             nodeScope.Connect()
 
+            ' The machines go to the cluster's other Up nodes in turn.
+            Dim targets = DatabaseManager.ExecuteQuery(
+                "SELECT NodeName FROM Nodes WHERE ClusterID = @c AND NodeName <> @n AND State = 'Up' ORDER BY NodeName",
+                New SqlParameter("@c", clusterID), New SqlParameter("@n", nodeName)).Rows.Cast(Of DataRow)().Select(Function(r) r("NodeName").ToString()).ToList()
+            If targets.Count = 0 Then
+                MsgBox($"No other node of this cluster is Up to take the VMs of '{nodeName}'.", vbExclamation) : Return
+            End If
+
             Dim vmCount = 0
+            Dim failed As New List(Of String)
             ' Caption='Virtual Machine' leaves out the host's own Msvm_ComputerSystem entry.
             ' EnabledState=2 (Enabled) keeps only running machines.
             Using searcher As New ManagementObjectSearcher(nodeScope,
                 New ObjectQuery("SELECT Name, ElementName FROM Msvm_ComputerSystem WHERE Caption='Virtual Machine' AND EnabledState=2"))
                 For Each vm As ManagementObject In searcher.Get()
-                    ' A failure for one machine is swallowed so the rest are still tried, and that
-                    ' machine is not added to vmCount.
+                    ' A failure for one machine is noted so the rest are still tried, and that
+                    ' machine is not added to vmCount but named in the message below.
                     Try
                         ' Use cluster-aware live migration
                         Dim clScope As New ManagementScope(
@@ -657,22 +670,23 @@ Public Class frmClusterNodes
                             For Each migSvc As ManagementObject In cSearcher.Get()
                                 Dim mp = migSvc.GetMethodParameters("MigrateVirtualSystemToHost")
                                 mp("ComputerSystem") = vm.Path.Path
-                                mp("DestinationHost") = ""
-                                migSvc.InvokeMethod("MigrateVirtualSystemToHost", mp, Nothing)
-                                ' This counts each call that returned without throwing, once per
-                                ' migration service instance found. The method's return value is
-                                ' not read, so the total is calls initiated, not migrations
-                                ' completed.
-                                vmCount += 1
+                                mp("DestinationHost") = targets((vmCount + failed.Count) Mod targets.Count)
+                                Dim rc = CInt(migSvc.InvokeMethod("MigrateVirtualSystemToHost", mp, Nothing)("ReturnValue"))
+                                ' This counts each call that returned 0 (done) or 4096 (job
+                                ' started), once per migration service instance found, so the
+                                ' total is migrations initiated, not completed.
+                                If rc = 0 OrElse rc = 4096 Then vmCount += 1 Else failed.Add($"{vm("ElementName")} (code {rc})")
                             Next
                         End Using
-                    Catch
+                    Catch ex As Exception
+                        failed.Add($"{vm("ElementName")} ({ex.Message})")
                     End Try
                 Next
             End Using
 
             MsgBox($"Evacuation initiated for {vmCount} VM(s) on '{nodeName}'." & vbCrLf &
-                   "Migration status will update on next poll.", vbInformation, "Evacuate Node")
+                   If(failed.Count > 0, "Not moved: " & String.Join(", ", failed) & vbCrLf, "") &
+                   "Migration status will update on next poll.", If(failed.Count > 0, vbExclamation, vbInformation), "Evacuate Node")
             LoadNodeGrid()
 
         Catch ex As Exception

@@ -112,20 +112,21 @@ Public Class frmMigrate
                 New ObjectQuery("SELECT * FROM MSCluster_Resource WHERE Type='Virtual Machine'"))
                 For Each mo As ManagementObject In sr.Get()
                     Dim resName = If(mo("Name") Is Nothing, "", mo("Name").ToString())
-                    ' The first resource that equals the VM name, equals it with the "Virtual
-                    ' Machine " prefix, or merely contains it is taken, so when several resources
-                    ' contain the name, enumeration order decides which one is used.
-                    If resName.Equals(_vmName, StringComparison.OrdinalIgnoreCase) OrElse
-                       resName.Equals("Virtual Machine " & _vmName, StringComparison.OrdinalIgnoreCase) OrElse
-                       resName.IndexOf(_vmName, StringComparison.OrdinalIgnoreCase) >= 0 Then
+                    ' A resource that equals the VM name, or equals it with the "Virtual Machine "
+                    ' prefix, is taken at once. The first one that merely contains it is kept
+                    ' only until such an exact match turns up.
+                    Dim exact = resName.Equals(_vmName, StringComparison.OrdinalIgnoreCase) OrElse
+                       resName.Equals("Virtual Machine " & _vmName, StringComparison.OrdinalIgnoreCase)
+                    If exact OrElse (resGroup = "" AndAlso
+                       resName.IndexOf(_vmName, StringComparison.OrdinalIgnoreCase) >= 0) Then
                         Try
                             ' A missing OwnerGroup makes ToString throw, and the exception is
-                            ' swallowed. The loop still exits with resGroup empty, which leads to
-                            ' the "Could not find" message below.
+                            ' swallowed. resGroup keeps its value, and an empty one leads to the
+                            ' "Could not find" message below.
                             resGroup = mo("OwnerGroup").ToString()
                         Catch
                         End Try
-                        Exit For
+                        If exact Then Exit For
                     End If
                 Next
             End Using

@@ -259,9 +259,9 @@ Public Class frmVMList
 
             Case "colState"
                 ' State colored bold text
-                Dim sf As New StringFormat() With {.LineAlignment = StringAlignment.Center}
-                Using b As New SolidBrush(StateColor(d.State))
-                    g.DrawString(d.State, New Font("Segoe UI", 8.5, FontStyle.Bold), b,
+                Using sf As New StringFormat() With {.LineAlignment = StringAlignment.Center},
+                      b As New SolidBrush(StateColor(d.State)), f As New Font("Segoe UI", 8.5, FontStyle.Bold)
+                    g.DrawString(d.State, f, b,
                                      New RectangleF(CSng(e.CellBounds.X + 8), CSng(e.CellBounds.Y),
                                                     CSng(e.CellBounds.Width - 8), CSng(e.CellBounds.Height)), sf)
                 End Using
@@ -292,9 +292,9 @@ Public Class frmVMList
         ' 94, so 50 percent fills 47 pixels. A negative value gives a negative width, which the
         ' check below skips.
         Dim barF As Integer = CInt(barW * Math.Min(pct, 100) / 100)
-        Dim sf As New StringFormat() With {.LineAlignment = StringAlignment.Near}
-        Using tb As New SolidBrush(Color.White)
-            g.DrawString(txt, New Font("Segoe UI", 8.5), tb,
+        Using sf As New StringFormat() With {.LineAlignment = StringAlignment.Near},
+              tb As New SolidBrush(Color.White), f As New Font("Segoe UI", 8.5)
+            g.DrawString(txt, f, tb,
                              New RectangleF(CSng(barX), CSng(b.Top + 8), CSng(barW), 20), sf)
         End Using
         Using bg As New SolidBrush(ColorTranslator.FromHtml("#2A2E38"))
@@ -342,7 +342,7 @@ Public Class frmVMList
         PowerAction(SelectedVM(), 2, "Start")
     End Sub
     Private Sub btnStop_Click(s As Object, e As EventArgs) Handles btnStop.Click
-        PowerAction(SelectedVM(), 3, "Shut Down")
+        PowerAction(SelectedVM(), 4, "Shut Down")
     End Sub
     Private Sub btnPause_Click(s As Object, e As EventArgs) Handles btnPause.Click
         PowerAction(SelectedVM(), 9, "Pause")
@@ -376,7 +376,7 @@ Public Class frmVMList
         PowerAction(SelectedVM(), 2, "Start")
     End Sub
     Private Sub mnuStop_Click(s As Object, e As EventArgs) Handles mnuStop.Click
-        PowerAction(SelectedVM(), 3, "Shut Down")
+        PowerAction(SelectedVM(), 4, "Shut Down")
     End Sub
     Private Sub mnuPause_Click(s As Object, e As EventArgs) Handles mnuPause.Click
         PowerAction(SelectedVM(), 9, "Pause")
@@ -426,15 +426,20 @@ Public Class frmVMList
             Dim scope As New ManagementScope(
                 String.Format("\\{0}\root\virtualization\v2", vm.NodeName), opts)
             scope.Connect()
+            ' Shut Down (4) asks the guest to shut down through its shutdown integration
+            ' component; every other state goes to RequestStateChange, where 3 is a hard power-off.
+            Dim shutDown = stateCode = 4
+            Dim method = If(shutDown, "InitiateShutdown", "RequestStateChange")
             Using s As New ManagementObjectSearcher(scope,
-                  New ObjectQuery(String.Format(
-                    "SELECT * FROM Msvm_ComputerSystem WHERE Name='{0}'", vm.VMGUID)))
+                  New ObjectQuery(String.Format(If(shutDown,
+                    "SELECT * FROM Msvm_ShutdownComponent WHERE SystemName='{0}'",
+                    "SELECT * FROM Msvm_ComputerSystem WHERE Name='{0}'"), vm.VMGUID)))
                 For Each obj As ManagementObject In s.Get()
-                    Dim p As ManagementBaseObject = obj.GetMethodParameters("RequestStateChange")
-                    p("RequestedState") = stateCode
+                    Dim p As ManagementBaseObject = obj.GetMethodParameters(method)
+                    If shutDown Then p("Force") = False : p("Reason") = "Shut down from Hyper-V This!" Else p("RequestedState") = stateCode
                     ' A return value of 0 or 4096 is reported as initiated; any other code is
                     ' shown to the user.
-                    Dim r As Integer = CInt(obj.InvokeMethod("RequestStateChange", p, Nothing)("ReturnValue"))
+                    Dim r As Integer = CInt(obj.InvokeMethod(method, p, Nothing)("ReturnValue"))
                     If r = 0 OrElse r = 4096 Then
                         MsgBox(String.Format("'{0}' — {1} initiated.", vm.VMName, actionName),
                                   vbInformation, "Hyper-V This!")
@@ -488,9 +493,14 @@ Public Class frmVMList
                             p("AffectedSystem") = vmo.Path.Path
                             p("SnapshotSettings") = ""
                             p("SnapshotType") = 2
-                            svc.InvokeMethod("CreateSnapshot", p, Nothing)
-                            MsgBox(String.Format("Checkpoint initiated for '{0}'.", vm.VMName),
+                            ' 0 is done and 4096 a started job; any other code is a refusal.
+                            Dim r As Integer = CInt(svc.InvokeMethod("CreateSnapshot", p, Nothing)("ReturnValue"))
+                            If r = 0 OrElse r = 4096 Then
+                                MsgBox(String.Format("Checkpoint initiated for '{0}'.", vm.VMName),
                                       vbInformation, "Hyper-V This!")
+                            Else
+                                MsgBox(String.Format("Checkpoint returned code {0}.", r), vbExclamation, "Hyper-V This!")
+                            End If
                         Next
                     End Using : Exit For
                 Next

@@ -140,6 +140,23 @@ Public Class WmiTests
     End Sub
 
     <Fact>
+    Public Sub NodesMenuEvacuatesTheRightClickedNodeAndNamesVMsLeft()
+        ' HV03 has gone down since the last poll, so the VM sent there stays on HV02.
+        EditLab(Sub(x) x.Descendants("Node").Single(Function(n) n.@Name = "HV03").@State = "Down")
+        Dim page = OpenPage("Nodes")
+        Dim grid = Ctl(Of DataGridView)(page, "_nodeGrid")
+        SelectRow(grid, "colName", "HV01")
+        Dim hv02 = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("colName").Value) = "HV02").Index
+        CallPrivate(grid, "OnCellMouseDown", New DataGridViewCellMouseEventArgs(1, hv02, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0)))
+        Dim item = Ctl(Of ContextMenuStrip)(page, "_contextMenu").Items.OfType(Of ToolStripMenuItem)().Single(Function(i) CStr(i.Tag) = "Evacuate")
+        Dim texts = Confirm(Sub() item.PerformClick())
+        Assert.StartsWith("Live migrate ALL VMs off 'HV02'?", texts(0))
+        Assert.Contains("Evacuation initiated for 1 VM(s) on 'HV02'.", texts(1))
+        Assert.Contains("Not moved: WEB02 (code 5050)", texts(1))
+        Assert.Equal("HV01", LabVM("WEB01").Parent.@Name)
+    End Sub
+
+    <Fact>
     Public Sub VMsPagePowerActions()
         Dim page = OpenPage("VMs")
         Dim grid = Ctl(Of DataGridView)(page, "dgvVMs")
@@ -153,6 +170,11 @@ Public Class WmiTests
         Next
         Poll() : CType(page, IRefreshable).RefreshData()
         Assert.Equal({"Running", "Saved", "Stopped"}, {"APP01", "WEB01", "WEB02"}.Select(Function(v) CStr(SelectRow(grid, "colName", v).Cells("colState").Value)))
+        ' Shut Down asks the guest, which a paused VM cannot answer: it is refused, not powered off.
+        SelectRow(grid, "colName", "APP01")
+        Confirm(Sub() Click(page, "btnPause_Click"))
+        Assert.Contains(Confirm(Sub() Click(page, "btnStop_Click")), Function(t) t.Contains("State change returned code 32775"))
+        Assert.Equal("9", LabVM("APP01").@EnabledState)
     End Sub
 
     <Fact>
@@ -161,6 +183,10 @@ Public Class WmiTests
         SelectRow(Ctl(Of DataGridView)(page, "dgvVMs"), "colName", "DC01")
         Assert.Contains(Confirm(Sub() Click(page, "btnCheckpoint_Click")), Function(t) t.Contains("Checkpoint initiated for 'DC01'"))
         Assert.StartsWith("DC01 - (", LabVM("DC01").Elements("Checkpoint").Single().@Name)
+        ' At Hyper-V's 50 checkpoints the host refuses another, and the page says so.
+        EditLab(Sub(x) x.Descendants("VM").Single(Function(v) v.@Name = "DC01").Add(Enumerable.Range(1, 49).Select(Function(i) <Checkpoint Id=<%= Guid.NewGuid().ToString() %> Name="old"/>)))
+        Assert.Contains(Confirm(Sub() Click(page, "btnCheckpoint_Click")), Function(t) t.Contains("Checkpoint returned code 32768"))
+        Assert.Equal(50, LabVM("DC01").Elements("Checkpoint").Count())
     End Sub
 
     <Fact>
@@ -186,6 +212,8 @@ Public Class WmiTests
 
     <Fact>
     Public Sub VMsPageMigratesVM()
+        ' The cluster lists a VM whose name holds SQL01's before SQL01 itself.
+        EditLab(Sub(x) x.Descendants("VM").Single(Function(v) v.@Name = "DC01").@Name = "SQL01-DEV")
         Dim page = OpenPage("VMs")
         Ctl(Of ComboBox)(page, "cboCluster").SelectedIndex = 1
         Dim grid = Ctl(Of DataGridView)(page, "dgvVMs")
@@ -196,6 +224,7 @@ Public Class WmiTests
                     Click(f, "btnMigrate_Click")
                 End Sub)
         Assert.Equal("HV03", LabVM("SQL01").Parent.@Name)
+        Assert.Equal("HV01", LabVM("SQL01-DEV").Parent.@Name)
         Assert.Equal("1", Db("SELECT COUNT(*) FROM VMMovementLog WHERE VMName = 'SQL01' AND SourceNodeName = 'HV01' AND DestNodeName = 'HV03' AND MovementType = 'Migration'"))
         Poll() : CType(page, IRefreshable).RefreshData()
         Assert.Equal("HV03", CStr(SelectRow(grid, "colName", "SQL01").Cells("colNode").Value))

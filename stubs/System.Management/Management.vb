@@ -310,6 +310,12 @@ Namespace System.Management
                     Next
                 Case "root\virtualization\v2:msvm_virtualsystemsnapshotservice"
                     r.Add(Make(v, scope, "Msvm_VirtualSystemSnapshotService", "vssnapsvc", "Name", "Name", "vssnapsvc"))
+                Case "root\virtualization\v2:msvm_shutdowncomponent"
+                    ' The guest's shutdown integration component is there while the VM runs or
+                    ' is paused.
+                    For Each x In n.<VM>.Where(AddressOf Holds)
+                        r.Add(Make(v, scope, "Msvm_ShutdownComponent", x.@Id, "SystemName", "SystemName", x.@Id))
+                    Next
                 Case "root\virtualization\v2:msvm_virtualsystemmigrationservice"
                     r.Add(Make(v, scope, "Msvm_VirtualSystemMigrationService", "vsmigrationsvc", "Name", "Name", "vsmigrationsvc"))
                 Case Else
@@ -332,10 +338,17 @@ Namespace System.Management
                         If n.@State <> If(pause, "Up", "Paused") Then rc = 5023 Else n.@State = If(pause, "Paused", "Up")
                     Case "Msvm_ComputerSystem.RequestStateChange"
                         rc = ChangeState(vmById(o.Key), CInt(p("RequestedState")))
+                    Case "Msvm_ShutdownComponent.InitiateShutdown"
+                        ' The guest shuts itself down, so the VM ends off; 32775 = not running.
+                        Dim x = vmById(o.Key)
+                        If x Is Nothing OrElse x.@EnabledState <> "2" Then rc = 32775 Else x.@EnabledState = "3"
                     Case "Msvm_VirtualSystemSnapshotService.CreateSnapshot"
                         Dim x = vmById(keyOf(p("AffectedSystem"), "Name"))
                         If x Is Nothing Then
                             rc = 32773
+                        ElseIf x.<Checkpoint>.Count() >= 50 Then
+                            ' Hyper-V keeps at most 50 checkpoints of a VM (32768 = failed).
+                            rc = 32768
                         Else
                             x.Add(<Checkpoint Id=<%= Guid.NewGuid().ToString().ToUpper() %>
                                       Name=<%= x.@Name & " - (" & DateTime.Now.ToString("M/d/yyyy - h:mm:ss tt", CultureInfo.InvariantCulture) & ")" %>
@@ -359,7 +372,9 @@ Namespace System.Management
                     Case "MSCluster_ResourceGroup.MoveToNewNodeEx"
                         rc = Move(c.<Node>.<VM>.FirstOrDefault(Function(x) Same(x.@Name, o.Key)), CStr(p("NodeName")))
                     Case "Msvm_VirtualSystemMigrationService.MigrateVirtualSystemToHost"
-                        rc = Move(vmById(keyOf(p("ComputerSystem"), "Name")), CStr(p("DestinationHost")))
+                        ' Hyper-V needs a destination host: none is an invalid parameter (32773).
+                        Dim dest = CStr(p("DestinationHost"))
+                        rc = If(String.IsNullOrEmpty(dest), 32773, Move(vmById(keyOf(p("ComputerSystem"), "Name")), dest))
                     Case Else
                         Throw New COMException("Invalid method ", &H8004102E)
                 End Select

@@ -413,11 +413,12 @@ Public Class RCAEngine
                 })
             Next
 
-            ' There is no time filter, so this counts VMs on the node in VirtualMachines at
-            ' analysis time, not at downAt.
+            ' The VMs on the node at downAt: those still recorded there and those that moved off it
+            ' (failed over) since.
             Dim affectedVMs = DatabaseManager.ExecuteQuery(
-                "SELECT VMName FROM VirtualMachines WHERE ClusterID = @c AND CurrentNodeName = @n",
-                New SqlParameter() {New SqlParameter("@c", clusterID), New SqlParameter("@n", nodeName)})
+                "SELECT VMName FROM VirtualMachines WHERE ClusterID = @c AND CurrentNodeName = @n " &
+                "UNION SELECT VMName FROM VMMovementLog WHERE ClusterID = @c AND SourceNodeName = @n AND DetectedAt >= @t",
+                New SqlParameter() {New SqlParameter("@c", clusterID), New SqlParameter("@n", nodeName), New SqlParameter("@t", downAt)})
 
             timeline.Add(New RCATimelineEntry With {
                 .EntryTime = downAt,
@@ -659,11 +660,18 @@ Public Class RCAEngine
 
     Private Shared Function BuildAnomalyRCA(clusterID As Integer, anomaly As AnomalyResult) As RCAFinding
         Try
+            ' The event is the anomaly's first alert in the last seven days, so repeated analyses of
+            ' a persisting anomaly give the same finding; without an alert yet it is now.
+            Dim firstAlert = DatabaseManager.ExecuteScalar(
+                "SELECT MIN(FiredAt) FROM AlertLog WHERE ClusterID = @c AND AlertType = @t AND EntityName = @n " &
+                "AND FiredAt > DATEADD(day, -7, GETDATE())",
+                New SqlParameter("@c", clusterID), New SqlParameter("@t", "Anomaly_" & anomaly.AnomalyType),
+                New SqlParameter("@n", anomaly.NodeName))
             Dim f As New RCAFinding With {
                 .Scenario = RCAScenario.AnomalySpike,
                 .EntityName = anomaly.NodeName,
                 .ClusterID = clusterID,
-                .EventTime = DateTime.Now,
+                .EventTime = If(IsDBNull(firstAlert) OrElse firstAlert Is Nothing, DateTime.Now, CDate(firstAlert)),
                 .Severity = RCASeverity.Warning
             }
 

@@ -231,6 +231,8 @@ Partial Public Class frmDashboard
     .BackColor = Color.Transparent}
         Dim sp2 As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
     .BackColor = Color.Transparent}
+        Dim sp3 As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
+    .BackColor = Color.Transparent}
 
         Dim content As New FlowLayoutPanel With {
             .FlowDirection = FlowDirection.TopDown,
@@ -251,7 +253,7 @@ Partial Public Class frmDashboard
         content.Controls.Add(sp2)
         content.Controls.Add(lblNodeHealth)
         content.Controls.Add(_nodeHealthPanel)
-        content.Controls.Add(sp2)
+        content.Controls.Add(sp3)
         content.Controls.Add(bottomRow)
 
         scrollArea.Controls.Add(content)
@@ -385,7 +387,7 @@ Partial Public Class frmDashboard
 
     Private Sub LoadAnomalies()
         _anomalyPanel.SuspendLayout()
-        _anomalyPanel.Controls.Clear()
+        _anomalyPanel.Controls.ClearAndDispose()
         Try
             Dim anomalies = AnomalyEngine.GetRecentAnomalies(_selectedClusterID)
             If anomalies.Count = 0 Then
@@ -397,6 +399,7 @@ Partial Public Class frmDashboard
                 .Location = New Point(0, 4)
             }
                 _anomalyPanel.Controls.Add(ok)
+                _anomalyPanel.ResumeLayout(True)
                 Return
             End If
             Dim yPos As Integer = 0
@@ -523,7 +526,7 @@ Partial Public Class frmDashboard
             ' Layout is suspended and the old cards cleared only after the query succeeds. A
             ' failed query therefore leaves the previous cards on screen.
             _nodeHealthPanel.SuspendLayout()
-            _nodeHealthPanel.Controls.Clear()
+            _nodeHealthPanel.Controls.ClearAndDispose()
             Dim yPos As Integer = 0
             For Each row As DataRow In dt.Rows
                 Dim card = BuildNodeHealthCard(row)
@@ -632,7 +635,7 @@ Partial Public Class frmDashboard
     Private Sub LoadAlertFeed()
         ' The old rows are cleared outside the Try. If the query fails, the feed stays empty
         ' with no message.
-        _alertFeedPanel.Controls.Clear()
+        _alertFeedPanel.Controls.ClearAndDispose()
         Try
             Dim clusterFilter As String = If(_selectedClusterID > 0, $"AND ClusterID = {_selectedClusterID}", "")
             ' The spaces around clusterFilter keep the SQL words apart whether or not a filter
@@ -671,7 +674,7 @@ Partial Public Class frmDashboard
 
     ' ── Recent VM movements ───────────────────────────────────────────────────
     Private Sub LoadMovementFeed()
-        _movementFeedPanel.Controls.Clear()
+        _movementFeedPanel.Controls.ClearAndDispose()
         Try
             Dim clusterFilter As String = If(_selectedClusterID > 0, $"AND ClusterID = {_selectedClusterID}", "")
             ' WHERE 1=1 gives the optional AND filter a condition to attach to.

@@ -272,7 +272,7 @@ Public Class frmRCA
 
     Private Sub LoadFindings()
         ' Clear findings list
-        _findingsPanel.Controls.Clear()
+        _findingsPanel.Controls.ClearAndDispose()
 
         ' Show analysing indicator
         _lblNoFindings = New Label() With {
@@ -311,7 +311,7 @@ Public Class frmRCA
             _currentFindings = _currentFindings.OrderByDescending(Function(f) f.EventTime).ToList()
 
             ' Rebuild findings list
-            _findingsPanel.Controls.Clear()
+            _findingsPanel.Controls.ClearAndDispose()
 
             If _currentFindings.Count = 0 Then
                 Dim lblNone As New Label() With {
@@ -343,7 +343,7 @@ Public Class frmRCA
         Catch ex As Exception
             ' Discards any cards added before the failure and shows the message in the list
             ' instead. The exception is not rethrown.
-            _findingsPanel.Controls.Clear()
+            _findingsPanel.Controls.ClearAndDispose()
             Dim lblErr As New Label() With {
                 .Text = "Error: " & ex.Message,
                 .ForeColor = ColorTranslator.FromHtml("#FF4444"),
@@ -459,10 +459,9 @@ Public Class frmRCA
 
         ' Click to show detail
         AddHandler card.Click, Sub(s, e) ShowDetail(capturedFinding)
-        ' Only controls already on the card when this loop runs get the detail handler. A control
-        ' added after the loop would not open the detail view when clicked.
+        ' Every control on the card but the acknowledge button opens the detail view when clicked.
         For Each ctrl As Control In card.Controls
-            AddHandler ctrl.Click, Sub(s, e) ShowDetail(capturedFinding)
+            If ctrl IsNot btnAck Then AddHandler ctrl.Click, Sub(s, e) ShowDetail(capturedFinding)
         Next
 
         ' Hover effect
@@ -490,7 +489,7 @@ Public Class frmRCA
     Private Sub ShowDetail(finding As RCAFinding)
         ' This also removes the placeholder label, which does not come back once a finding has
         ' been shown.
-        _detailPanel.Controls.Clear()
+        _detailPanel.Controls.ClearAndDispose()
         _detailPanel.AutoScroll = True
 
         Dim sevColor = GetSeverityColor(finding.Severity)

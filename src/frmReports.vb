@@ -168,7 +168,8 @@ Public Class frmReports
             PopulateGrid(_currentData)
 
             lblPreviewTitle.Text = _currentReportTitle & " — Preview"
-            lblRowCount.Text = _currentData.Rows.Count.ToString() & " row(s)"
+            ' An empty report keeps PopulateGrid's "No data for selected range".
+            If _currentData.Rows.Count > 0 Then lblRowCount.Text = _currentData.Rows.Count.ToString() & " row(s)"
             btnExportCSV.Enabled = (_currentData.Rows.Count > 0)
             btnExportPDF.Enabled = (_currentData.Rows.Count > 0)
 
@@ -194,6 +195,9 @@ Public Class frmReports
                 dgv.Height = pnlContent.Height - dgv.Top - 8
             End If
         Catch ex As Exception
+            ' The title may already name the failed report, so the previous data is not exported
+            ' under it.
+            btnExportCSV.Enabled = False : btnExportPDF.Enabled = False
             MsgBox("Error running report: " & ex.Message, MsgBoxStyle.Critical, "Hyper-V This!")
         Finally
             Cursor = Cursors.Default
@@ -500,7 +504,7 @@ Public Class frmReports
         ' partly filled.
         Try
             Dim row As DataRow = DirectCast(dgv.SelectedRows(0).DataBoundItem, DataRowView).Row
-            pnlRCADetail.Controls.Clear()
+            pnlRCADetail.Controls.ClearAndDispose()
             Dim lbl1 As New Label()
             lbl1.Text = row("Headline").ToString()
             lbl1.Font = New Font("Segoe UI", 10, FontStyle.Bold)

@@ -137,6 +137,7 @@ Public Class PageTests1
         Assert.True({"PROBABLE CAUSE", "EVENT TIMELINE", "HV02 — CPU: ", "VM 'WEB01' moved from HV02 to HV01"}.All(Function(t) d.Contains(t)), d)
         mig.Controls.OfType(Of Button)().Single().PerformClick()
         Assert.Null(card("VM 'WEB01'"))
+        Assert.True(mig.IsDisposed)
         Assert.Equal("1", Db("SELECT COUNT(*) FROM RCAFindings WHERE EntityName = 'WEB01' AND IsAcknowledged = 1"))
         Lab(Sub(x) MoveVM(x, "WEB02", "HV01"))
         button("Analyse").PerformClick()
@@ -145,6 +146,41 @@ Public Class PageTests1
         Assert.Empty(list.Controls.OfType(Of Panel)())
         Assert.Contains("No recent events to analyse", Texts(list))
         Assert.Equal("0", Db("SELECT COUNT(*) FROM RCAFindings WHERE IsAcknowledged = 0"))
+    End Sub
+
+    <Fact>
+    Public Sub RcaFindingsHoldAfterFailoverAndOverTime()
+        ' HV03 goes down with its VMs still recorded there, then the cluster fails them over while
+        ' CSV-Data fills up.
+        Lab(Sub(x) x...<Node>.Single(Function(n) n.@Name = "HV03").@State = "Down")
+        Lab(Sub(x)
+                MoveVM(x, "FILE01", "HV01") : MoveVM(x, "TEST01", "HV02")
+                x...<Volume>.Single(Function(v) v.@FriendlyName = "CSV-Data").@FreeGB = "30"
+            End Sub)
+        Dim page = OpenPage("RCA")
+        Dim list = Ctl(Of Panel)(page, "_findingsPanel")
+        Assert.Contains("Node 'HV03' went offline — 2 VMs affected", Texts(list))
+        ' The anomaly is acknowledged, then ten minutes pass with it still there.
+        list.Controls.OfType(Of Panel)().Single(Function(c) Texts(c).Contains("Anomaly on HV01: CSVCriticalSpace")).
+            Controls.OfType(Of Button)().Single().PerformClick()
+        DatabaseManager.ExecuteNonQuery("UPDATE RCAFindings SET EventTime = DATEADD(minute, -10, EventTime)")
+        DatabaseManager.ExecuteNonQuery("UPDATE AlertLog SET FiredAt = DATEADD(minute, -10, FiredAt)")
+        CType(page, IRefreshable).RefreshData()
+        Assert.DoesNotContain("Anomaly on HV01", Texts(list))
+        Assert.Equal("1", Db("SELECT COUNT(*) FROM RCAFindings WHERE Scenario = 'AnomalySpike'"))
+    End Sub
+
+    <Fact>
+    Public Sub DashboardRefreshFreesOldCardsAndKeepsLayingOut()
+        Dim page = OpenPage("Dashboard")
+        Dim panels = {"_anomalyPanel", "_nodeHealthPanel", "_alertFeedPanel", "_movementFeedPanel"}.Select(Function(p) Ctl(Of Control)(page, p)).ToList()
+        Dim old = panels.SelectMany(Function(p) p.Controls.Cast(Of Control)()).ToList()
+        CType(page, IRefreshable).RefreshData()
+        Assert.True(old.All(Function(c) c.IsDisposed))
+        ' With no anomalies the panel still lays out: a docked label takes its width.
+        Dim probe As New Label With {.Dock = DockStyle.Top}
+        panels(0).Controls.Add(probe)
+        Assert.Equal(panels(0).ClientSize.Width, probe.Width)
     End Sub
 
 End Class

@@ -184,7 +184,7 @@ Public Class PageTests2
             Ctl(Of DateTimePicker)(page, "dtpFrom").Value = Date.Today.AddDays(1)
             Ctl(Of DateTimePicker)(page, "dtpTo").Value = Date.Today.AddDays(2)
             Click(page, "btnRun_Click")
-            Assert.Equal("0 row(s)", Ctl(Of Label)(page, "lblRowCount").Text)
+            Assert.Equal("No data for selected range", Ctl(Of Label)(page, "lblRowCount").Text)
             Assert.False(Ctl(Of Button)(page, "btnExportCSV").Enabled OrElse Ctl(Of Button)(page, "btnExportPDF").Enabled)
             Ctl(Of DateTimePicker)(page, "dtpTo").Value = Date.Today
             Assert.Equal({"'From' date must be before 'To' date."}, Dialogs(Sub() Click(page, "btnRun_Click")))

@@ -102,7 +102,8 @@ Public Class SmartAlertEngine
                     End If
                 End If
             Next
-        Catch
+        Catch ex As Exception
+            WriteLog("CheckNodeDown ERROR: " & ex.Message)
         End Try
     End Sub
 

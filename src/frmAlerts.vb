@@ -242,11 +242,12 @@ Public Class frmAlerts
         Using borderPen As New Pen(Color.FromArgb(120, c))
             e.Graphics.DrawRectangle(borderPen, rect)
         End Using
-        Using textBrush As New SolidBrush(c)
-            Dim sf As New StringFormat() With {
-                .Alignment = StringAlignment.Center,
-                .LineAlignment = StringAlignment.Center}
-            e.Graphics.DrawString(sevText, New Font("Segoe UI", 8, FontStyle.Bold),
+        Using textBrush As New SolidBrush(c),
+              sf As New StringFormat() With {
+                  .Alignment = StringAlignment.Center,
+                  .LineAlignment = StringAlignment.Center},
+              f As New Font("Segoe UI", 8, FontStyle.Bold)
+            e.Graphics.DrawString(sevText, f,
                                   textBrush, rect, sf)
         End Using
         ' Marking the event handled stops the grid's default painting, which would otherwise draw

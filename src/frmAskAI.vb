@@ -179,10 +179,11 @@ Public Class frmAskAI
                 Return
             End If
 
-            ' Security check - SELECT only
-            Dim upper = sql.ToUpper().Trim()
-            If Not upper.StartsWith("SELECT") OrElse
-               System.Text.RegularExpressions.Regex.IsMatch(upper, "\b(DROP|DELETE|UPDATE|INSERT|EXEC|EXECUTE|XP_|SP_|TRUNCATE|ALTER|CREATE)\b") Then
+            ' Security check - one SELECT that only reads: no second statement after a ";", no
+            ' SELECT ... INTO, and no word of a statement that writes or runs code
+            Dim upper = sql.ToUpper().Trim().TrimEnd(";"c)
+            If Not upper.StartsWith("SELECT") OrElse upper.Contains(";") OrElse
+               System.Text.RegularExpressions.Regex.IsMatch(upper, "\b(DROP|DELETE|UPDATE|INSERT|INTO|MERGE|EXEC|EXECUTE|XP_\w*|SP_\w*|TRUNCATE|ALTER|CREATE|GRANT|REVOKE|DENY|DECLARE|DBCC|BACKUP|RESTORE|SHUTDOWN|KILL|BULK|OPENROWSET|OPENDATASOURCE|OPENQUERY)\b") Then
                 txtAnswer.Text = "Blocked — raw response was:" & vbCrLf & sql
                 txtAnswer.ForeColor = ColorTranslator.FromHtml("#FF4444")
                 Return
@@ -278,6 +279,10 @@ Public Class frmAskAI
                     Case """"c
                         result.Append("""")
                         i += 2
+                    Case "u"c
+                        ' \uXXXX is the character with that hexadecimal code.
+                        result.Append(ChrW(Convert.ToInt32(responseStr.Substring(i + 2, 4), 16)))
+                        i += 6
                     Case Else
                         result.Append(c)
                         i += 1

@@ -282,9 +282,10 @@ Public Class frmCSVHealth
 
         ' Label
         Dim pctStr As String = If(usedPct > 0, Math.Round(usedPct, 0).ToString() & "% used", "No data")
-        Using textBrush As New SolidBrush(Color.White)
-            Dim sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-            e.Graphics.DrawString(pctStr, New Font("Segoe UI", 8.0!), textBrush, barRect, sf)
+        Using textBrush As New SolidBrush(Color.White),
+              sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center},
+              f As New Font("Segoe UI", 8.0!)
+            e.Graphics.DrawString(pctStr, f, textBrush, barRect, sf)
         End Using
 
         e.Handled = True

@@ -179,7 +179,7 @@ Public Class frmCheckpoints
         If dgv.SelectedRows.Count = 0 Then MsgBox("Select a checkpoint to restore.", MsgBoxStyle.Exclamation, "Hyper-V This!") : Return
         Dim snapName = dgv.SelectedRows(0).Cells("colName").Value.ToString()
         Dim snapID = dgv.SelectedRows(0).Cells("colID").Value.ToString()
-        If MsgBox($"Restore VM '{_vmName}' to checkpoint '{snapName}'?" & vbCrLf & vbCrLf & "The VM will be reverted to this state. Any changes since this checkpoint will be lost.", MsgBoxStyle.Question Or MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Confirm Restore") <> MsgBoxResult.Yes Then Return
+        If MsgBox($"Restore VM '{_vmName}' to checkpoint '{snapName}'?" & vbCrLf & vbCrLf & "The VM will be reverted to this state. Any changes since this checkpoint will be lost.", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Confirm Restore") <> MsgBoxResult.Yes Then Return
         ' Restore runs on the UI thread, so the form does not respond until the WMI call returns.
         SetStatus("Restoring...", "#FFB300") : Refresh()
         Try
@@ -205,7 +205,7 @@ Public Class frmCheckpoints
         If dgv.SelectedRows.Count = 0 Then MsgBox("Select a checkpoint to delete.", MsgBoxStyle.Exclamation, "Hyper-V This!") : Return
         Dim snapName = dgv.SelectedRows(0).Cells("colName").Value.ToString()
         Dim snapID = dgv.SelectedRows(0).Cells("colID").Value.ToString()
-        If MsgBox($"Permanently delete checkpoint '{snapName}'?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Confirm Delete") <> MsgBoxResult.Yes Then Return
+        If MsgBox($"Permanently delete checkpoint '{snapName}'?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Confirm Delete") <> MsgBoxResult.Yes Then Return
         SetStatus("Deleting...", "#FF4444") : Refresh()
         Try
             Dim scope = GetScope()

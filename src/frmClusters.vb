@@ -175,8 +175,8 @@ Public Class frmClusters
             Case "colStatus"
                 ' Draw status text in its status colour
                 Dim txtColor = StatusColor(data.PollStatus, data.IsActive)
-                Using txtBrush As New SolidBrush(txtColor)
-                    g.DrawString(data.PollStatus, New Font("Segoe UI", 8.5F, FontStyle.Bold),
+                Using txtBrush As New SolidBrush(txtColor), txtFont As New Font("Segoe UI", 8.5F, FontStyle.Bold)
+                    g.DrawString(data.PollStatus, txtFont,
                                  txtBrush,
                                  New RectangleF(e.CellBounds.X + 8, e.CellBounds.Y,
                                                 e.CellBounds.Width - 8, e.CellBounds.Height),
@@ -185,6 +185,7 @@ Public Class frmClusters
                 e.Handled = True
 
         End Select
+        fmt.Dispose()
     End Sub
 
     Private Function StatusColor(status As String, active As Boolean) As Color

@@ -146,7 +146,7 @@ Public Class frmMain
             btn.FlatStyle = FlatStyle.Flat
             btn.FlatAppearance.BorderSize = 0
             btn.FlatAppearance.MouseOverBackColor = ColorTranslator.FromHtml("#22262F")
-            btn.FlatAppearance.MouseDownBackColor = ColorTranslator.FromHtml("#00D4FF22")
+            btn.FlatAppearance.MouseDownBackColor = Color.FromArgb(&H22, ColorTranslator.FromHtml("#00D4FF"))
             btn.BackColor = Color.Transparent
             btn.ForeColor = ColorTranslator.FromHtml("#8B95A5")
             btn.Font = New Font("Segoe UI", 9.5F, FontStyle.Regular)
@@ -285,8 +285,12 @@ Public Class frmMain
                       End Sub)
         Catch ex As Exception
             ' Errors are reported in the status bar instead of leaving the pool thread, where an
-            ' unhandled exception would end the process.
-            Me.Invoke(Sub() SetStatus("Poll error: " & ex.Message, StatusType.Error))
+            ' unhandled exception would end the process. Once the window has closed that Invoke
+            ' throws as well, and the error is dropped.
+            Try
+                Me.Invoke(Sub() SetStatus("Poll error: " & ex.Message, StatusType.Error))
+            Catch
+            End Try
         End Try
     End Sub
 

@@ -89,7 +89,8 @@ Public Class frmNodeDetail
                     If(IsDBNull(r("NumCPU")), "—", r("NumCPU").ToString()))
             Next
             lblVMCount.Text = $"{dt.Rows.Count} VM(s) on this node"
-        Catch
+        Catch ex As Exception
+            lblVMCount.Text = "Error: " & ex.Message
         End Try
     End Sub
 

@@ -35,6 +35,9 @@ Public Class frmSplash
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
 
+        ' Start fully transparent so the form does not flash opaque before the first fade tick.
+        Opacity = 0
+
         ' 16 ms is about 60 frames a second. Alpha rises by 18 per tick, so the fade-in takes 15
         ' ticks (about 240 ms).
         _fadeTimer.Interval = 16
@@ -182,28 +185,29 @@ Public Class frmSplash
         Using iconBorder = New Pen(ColorTranslator.FromHtml("#00D4FF"), 1.5F)
             g.DrawEllipse(iconBorder, 32, iconY - 8, 56, 56)
         End Using
-        Using iconFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF"))
-            g.DrawString("HV", New Font("Segoe UI", 16, FontStyle.Bold), iconFont,
-                         New RectangleF(32, iconY - 8, 56, 56),
-                         New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center})
+        Using iconFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")),
+              f = New Font("Segoe UI", 16, FontStyle.Bold),
+              sf = New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+            g.DrawString("HV", f, iconFont,
+                         New RectangleF(32, iconY - 8, 56, 56), sf)
         End Using
 
         ' ── App name ──
-        Using nameFont = New SolidBrush(Color.White)
-            g.DrawString("Hyper-V This!", New Font("Segoe UI", 22, FontStyle.Bold), nameFont, New Point(100, iconY))
+        Using nameFont = New SolidBrush(Color.White), f = New Font("Segoe UI", 22, FontStyle.Bold)
+            g.DrawString("Hyper-V This!", f, nameFont, New Point(100, iconY))
         End Using
 
         ' ── Tagline ──
-        Using tagFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF"))
-            g.DrawString("Hyper-V Cluster Smart Manager", New Font("Segoe UI", 10), tagFont, New Point(102, iconY + 36))
+        Using tagFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")), f = New Font("Segoe UI", 10)
+            g.DrawString("Hyper-V Cluster Smart Manager", f, tagFont, New Point(102, iconY + 36))
         End Using
 
         ' ── Version + licence ──
         Dim version = "v1.0.0"
         ' _licence stays Nothing until step 6, so a placeholder label is shown before then.
         Dim licLabel = If(_licence IsNot Nothing, _licence.StatusDisplay, "Checking licence...")
-        Using verFont = New SolidBrush(ColorTranslator.FromHtml("#555B66"))
-            g.DrawString($"{version}   |   {licLabel}", New Font("Segoe UI", 8.5F), verFont, New Point(102, iconY + 58))
+        Using verFont = New SolidBrush(ColorTranslator.FromHtml("#555B66")), f = New Font("Segoe UI", 8.5F)
+            g.DrawString($"{version}   |   {licLabel}", f, verFont, New Point(102, iconY + 58))
         End Using
 
         ' ── Divider ──
@@ -241,16 +245,17 @@ Public Class frmSplash
         End If
 
         ' ── Status text ──
-        Using statusFont = New SolidBrush(ColorTranslator.FromHtml("#8B95A5"))
-            g.DrawString(_status, New Font("Segoe UI", 8.5F), statusFont, New Point(barX, barY + 14))
+        Using statusFont = New SolidBrush(ColorTranslator.FromHtml("#8B95A5")), f = New Font("Segoe UI", 8.5F)
+            g.DrawString(_status, f, statusFont, New Point(barX, barY + 14))
         End Using
 
         ' ── Copyright ──
         Dim copy = $"© {DateTime.Now.Year} Hyper-V This!  —  clustermanager.example"
-        Using copyFont = New SolidBrush(ColorTranslator.FromHtml("#333840"))
-            g.DrawString(copy, New Font("Segoe UI", 7.5F), copyFont,
-                         New RectangleF(0, h - 24, w, 20),
-                         New StringFormat With {.Alignment = StringAlignment.Center})
+        Using copyFont = New SolidBrush(ColorTranslator.FromHtml("#333840")),
+              f = New Font("Segoe UI", 7.5F),
+              sf = New StringFormat With {.Alignment = StringAlignment.Center}
+            g.DrawString(copy, f, copyFont,
+                         New RectangleF(0, h - 24, w, 20), sf)
         End Using
 
         ' ── Border ──

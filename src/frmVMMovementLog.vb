@@ -231,24 +231,26 @@ Public Class frmVMMovementLog
         ' content over the background drawn above.
         Select Case dgvMovements.Columns(e.ColumnIndex).Name
             Case "colIcon"
-                Using b As New SolidBrush(MoveColor(mt))
-                    g.DrawString(If(e.Value IsNot Nothing, e.Value.ToString(), ""), New Font("Segoe UI", 10), b, New RectangleF(e.CellBounds.X, e.CellBounds.Y, e.CellBounds.Width, e.CellBounds.Height), ctr)
+                Using b As New SolidBrush(MoveColor(mt)), f As New Font("Segoe UI", 10)
+                    g.DrawString(If(e.Value IsNot Nothing, e.Value.ToString(), ""), f, b, New RectangleF(e.CellBounds.X, e.CellBounds.Y, e.CellBounds.Width, e.CellBounds.Height), ctr)
                 End Using
                 e.Handled = True
 
             Case "colArrow"
-                Using b As New SolidBrush(ColorTranslator.FromHtml("#555B66"))
-                    g.DrawString("→", New Font("Segoe UI", 10, FontStyle.Bold), b, New RectangleF(e.CellBounds.X, e.CellBounds.Y, e.CellBounds.Width, e.CellBounds.Height), ctr)
+                Using b As New SolidBrush(ColorTranslator.FromHtml("#555B66")), f As New Font("Segoe UI", 10, FontStyle.Bold)
+                    g.DrawString("→", f, b, New RectangleF(e.CellBounds.X, e.CellBounds.Y, e.CellBounds.Width, e.CellBounds.Height), ctr)
                 End Using
                 e.Handled = True
 
             Case "colMoveType"
-                Using b As New SolidBrush(MoveColor(mt))
-                    g.DrawString(mt, New Font("Segoe UI", 8.5!, FontStyle.Bold), b,
+                Using b As New SolidBrush(MoveColor(mt)), f As New Font("Segoe UI", 8.5!, FontStyle.Bold)
+                    g.DrawString(mt, f, b,
                              New RectangleF(e.CellBounds.X + 8, e.CellBounds.Y, e.CellBounds.Width - 8, e.CellBounds.Height), lft)
                 End Using
                 e.Handled = True
         End Select
+        ctr.Dispose()
+        lft.Dispose()
     End Sub
 
     Private Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click

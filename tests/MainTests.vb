@@ -38,6 +38,9 @@ Public Class MainTests
         Assert.Equal("Clusters: 1", Ctl(Of ToolStripLabel)(Host, "lblClusterCount").Text)
         Assert.Equal($"⚠ {DatabaseManager.GetActiveAlertCount()} Alert(s)", Ctl(Of ToolStripLabel)(Host, "lblAlertCount").Text)
         Assert.Equal(3, DatabaseManager.GetNodesByCluster(c).Rows.Count)
+        ' A poll that ends after the window has closed keeps its error on the pool thread.
+        Host.Dispose()
+        CallPrivate(Host, "PollCallback", New Object() {Nothing})
     End Sub
 
     <Fact>

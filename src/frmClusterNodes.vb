@@ -642,10 +642,10 @@ Public Class frmClusterNodes
             ' Migration goes through the cluster name below.
             nodeScope.Connect()
 
-            ' The machines go to the cluster's other Up nodes in turn.
-            Dim targets = DatabaseManager.ExecuteQuery(
-                "SELECT NodeName FROM Nodes WHERE ClusterID = @c AND NodeName <> @n AND State = 'Up' ORDER BY NodeName",
-                New SqlParameter("@c", clusterID), New SqlParameter("@n", nodeName)).Rows.Cast(Of DataRow)().Select(Function(r) r("NodeName").ToString()).ToList()
+            ' The machines go to the cluster's other Up nodes in turn, chosen as frmMigrate does.
+            Dim targets = DatabaseManager.GetNodesByCluster(clusterID).Rows.Cast(Of DataRow)().
+                Where(Function(r) r("NodeName").ToString() <> nodeName AndAlso r("State").ToString() = "Up").
+                Select(Function(r) r("NodeName").ToString()).ToList()
             If targets.Count = 0 Then
                 MsgBox($"No other node of this cluster is Up to take the VMs of '{nodeName}'.", vbExclamation) : Return
             End If

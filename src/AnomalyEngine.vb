@@ -28,7 +28,7 @@ Public Class AnomalyEngine
             anomalies.AddRange(DetectCPUAnomalies(clusterID))
             anomalies.AddRange(DetectMemoryAnomalies(clusterID))
             anomalies.AddRange(DetectVMCountAnomalies(clusterID))
-            anomalies.AddRange(DetectCSVDropAnomalies(clusterID))
+            anomalies.AddRange(DetectCSVLowSpaceAnomalies(clusterID))
         Catch ex As Exception
             ' Silently handle
         End Try
@@ -134,10 +134,9 @@ Public Class AnomalyEngine
                 ' example, 50 - 20 = 30.0.
                 Dim deviationPct As Decimal = Math.Round(currentCPU - avgCPU, 1)
 
-                ' Despite the constant names, severity compares the current/average ratio, not
-                ' standard deviations. With an average of 20%, a reading of 50% gives a ratio of
-                ' 2.5 (Critical), and 30% gives 1.5 (Warning).
-                If ratio >= CPU_CRITICAL_SIGMA Then
+                ' Severity compares the current/average ratio. With an average of 20%, a reading of
+                ' 50% gives a ratio of 2.5 (Critical), and 30% gives 1.5 (Warning).
+                If ratio >= CPU_CRITICAL_RATIO Then
                     anomalies.Add(New AnomalyResult With {
                         .ClusterID = clusterID,
                         .NodeName = nodeName,
@@ -148,7 +147,7 @@ Public Class AnomalyEngine
                         .DeviationPct = deviationPct,
                         .Message = $"{nodeName}: CPU at {currentCPU:F0}% — {ratio:F1}x above 7-day average of {avgCPU:F0}%"
                     })
-                ElseIf ratio >= CPU_WARNING_SIGMA Then
+                ElseIf ratio >= CPU_WARNING_RATIO Then
                     anomalies.Add(New AnomalyResult With {
                         .ClusterID = clusterID,
                         .NodeName = nodeName,
@@ -206,7 +205,7 @@ Public Class AnomalyEngine
 
                 ' With an average of 40%, a reading of 80% gives a ratio of 2.0 (Critical), and
                 ' 56% gives 1.4 (Warning).
-                If ratio >= MEM_CRITICAL_SIGMA Then
+                If ratio >= MEM_CRITICAL_RATIO Then
                     anomalies.Add(New AnomalyResult With {
                         .ClusterID = clusterID,
                         .NodeName = nodeName,
@@ -217,7 +216,7 @@ Public Class AnomalyEngine
                         .DeviationPct = deviationPct,
                         .Message = $"{nodeName}: Memory at {currentMem:F0}% — {ratio:F1}x above 7-day average of {avgMem:F0}%"
                     })
-                ElseIf ratio >= MEM_WARNING_SIGMA Then
+                ElseIf ratio >= MEM_WARNING_RATIO Then
                     anomalies.Add(New AnomalyResult With {
                         .ClusterID = clusterID,
                         .NodeName = nodeName,
@@ -276,14 +275,14 @@ Public Class AnomalyEngine
                 Dim minVMs As Integer = If(IsDBNull(row("MinVMs")), 0, CInt(row("MinVMs")))
 
                 ' Node gained a lot of VMs (> compared to max)
-                Dim vmGainThreshold As Integer = Math.Max(2, CInt(Math.Ceiling(CDbl(avgVMs) * 0.3)))
+                Dim vmCountMargin As Integer = Math.Max(2, CInt(Math.Ceiling(avgVMs * 0.3)))
                 ' The margin is at least 2 VMs, or 30% of the average rounded up. For example, avg
                 ' 10, max 12, min 8 gives a margin of 3, a high threshold of 15 and a low
                 ' threshold of 5. Then 16 VMs raises VMCountHigh and 4 raises VMCountLow.
-                Dim highThreshold As Integer = maxVMs + vmGainThreshold
+                Dim highThreshold As Integer = maxVMs + vmCountMargin
                 ' Clamped at 0. When min is at or below the margin, the low alert can never fire,
                 ' since a count cannot be below 0.
-                Dim lowThreshold As Integer = Math.Max(0, minVMs - vmGainThreshold)
+                Dim lowThreshold As Integer = Math.Max(0, minVMs - vmCountMargin)
 
                 ' Both VM alerts are only Warning. DeviationPct holds a VM-count difference here,
                 ' not a percent. The low alert also needs an average above 1.
@@ -320,7 +319,7 @@ Public Class AnomalyEngine
     ''' <summary>
     ''' Detect CSV volumes with low free space
     ''' </summary>
-    Private Shared Function DetectCSVDropAnomalies(ByVal clusterID As Integer) As List(Of AnomalyResult)
+    Private Shared Function DetectCSVLowSpaceAnomalies(ByVal clusterID As Integer) As List(Of AnomalyResult)
         Dim anomalies As New List(Of AnomalyResult)
 
         Try
@@ -391,13 +390,13 @@ Public Class AnomalyEngine
     End Function
 
     ' Anomaly thresholds
-    Private Const CPU_WARNING_SIGMA As Decimal = 1.5D
+    Private Const CPU_WARNING_RATIO As Decimal = 1.5D
     ''' <summary>
     ''' These are current/average multipliers: 1.5 means 50% above the baseline.
     ''' </summary>
-    Private Const CPU_CRITICAL_SIGMA As Decimal = 2.5D
-    Private Const MEM_WARNING_SIGMA As Decimal = 1.4D
-    Private Const MEM_CRITICAL_SIGMA As Decimal = 2.0D
+    Private Const CPU_CRITICAL_RATIO As Decimal = 2.5D
+    Private Const MEM_WARNING_RATIO As Decimal = 1.4D
+    Private Const MEM_CRITICAL_RATIO As Decimal = 2.0D
     Private Const CSV_DROP_WARNING_GB As Decimal = 10D
     Private Const CSV_DROP_CRITICAL_GB As Decimal = 25D
 

@@ -102,10 +102,6 @@ Public Class DatabaseManager
         Return dt
     End Function
 
-    Public Shared Function ExecuteQueryPublic(sql As String) As DataTable
-        Return ExecuteQuery(sql)
-    End Function
-
 #End Region
 
 #Region "AppSettings"
@@ -457,8 +453,7 @@ Public Class DatabaseManager
         Else
             ExecuteNonQuery(
                 "UPDATE AlertLog SET AcknowledgedAt=GETDATE(), " &
-                "AcknowledgedBy=SYSTEM_USER, IsResolved=1 WHERE IsResolved=0",
-                New SqlParameter() {})
+                "AcknowledgedBy=SYSTEM_USER, IsResolved=1 WHERE IsResolved=0")
         End If
     End Sub
 

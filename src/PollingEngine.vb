@@ -125,10 +125,10 @@ Public Class PollingEngine
         Dim scope = GetHostScope(nodeName)
 
         ' CPU load
-        Using s1 As New ManagementObjectSearcher(scope,
+        Using cpuSearcher As New ManagementObjectSearcher(scope,
                 New ObjectQuery("SELECT LoadPercentage FROM Win32_Processor"))
             Dim total As Decimal = 0 : Dim count As Integer = 0
-            For Each o As ManagementObject In s1.Get()
+            For Each o As ManagementObject In cpuSearcher.Get()
                 ' A null LoadPercentage counts as 0 and still adds to the count, so it pulls the
                 ' average down.
                 total += CDec(If(o("LoadPercentage"), 0)) : count += 1
@@ -137,9 +137,9 @@ Public Class PollingEngine
         End Using
 
         ' Memory + OS version
-        Using s2 As New ManagementObjectSearcher(scope,
+        Using memSearcher As New ManagementObjectSearcher(scope,
                 New ObjectQuery("SELECT TotalVisibleMemorySize, FreePhysicalMemory, OSArchitecture, Version FROM Win32_OperatingSystem"))
-            For Each o As ManagementObject In s2.Get()
+            For Each o As ManagementObject In memSearcher.Get()
                 Dim totalKB As Long = CLng(If(o("TotalVisibleMemorySize"), 0))
                 Dim freeKB As Long = CLng(If(o("FreePhysicalMemory"), 0))
                 ' Win32_OperatingSystem reports memory in KB; 1048576 KB is 1 GB, e.g. 16777216 KB
@@ -155,9 +155,9 @@ Public Class PollingEngine
         End Using
 
         ' Uptime
-        Using s3 As New ManagementObjectSearcher(scope,
+        Using uptimeSearcher As New ManagementObjectSearcher(scope,
                 New ObjectQuery("SELECT LastBootUpTime FROM Win32_OperatingSystem"))
-            For Each o As ManagementObject In s3.Get()
+            For Each o As ManagementObject In uptimeSearcher.Get()
                 Dim bootStr As String = If(o("LastBootUpTime") Is Nothing, "", o("LastBootUpTime").ToString())
                 ' Shorter strings cannot hold the yyyyMMddHHmmss part the DMTF converter needs, so
                 ' they are skipped and uptime stays 0.
@@ -218,7 +218,7 @@ Public Class PollingEngine
 
                 Dim cpuPct As Decimal = 0
                 Dim memGB As Decimal = 0
-                Dim vmgen As Integer = 1
+                Dim numCPU As Integer = 1
 
                 ' A VM with no GUID is neither measured nor upserted, because the GUID is the key
                 ' for both lookups.
@@ -227,13 +227,13 @@ Public Class PollingEngine
                     Try
                         Using ps As New ManagementObjectSearcher(scope,
                                 New ObjectQuery("SELECT LoadPercentage FROM Msvm_Processor WHERE SystemName='" & vmGuid.Replace("'", "\'") & "'"))
-                            Dim pt As Decimal = 0, pc As Integer = 0
+                            Dim loadTotal As Decimal = 0, loadCount As Integer = 0
                             For Each po As ManagementObject In ps.Get()
                                 Dim lv = po("LoadPercentage")
                                 ' Only processors that report a load enter the average.
-                                If lv IsNot Nothing Then pt += CDec(lv) : pc += 1 : vmgen = pc
+                                If lv IsNot Nothing Then loadTotal += CDec(lv) : loadCount += 1 : numCPU = loadCount
                             Next
-                            If pc > 0 Then cpuPct = Math.Round(pt / pc, 1)
+                            If loadCount > 0 Then cpuPct = Math.Round(loadTotal / loadCount, 1)
                         End Using
                     Catch : End Try
 
@@ -267,7 +267,7 @@ Public Class PollingEngine
                                                    $"VM '{vmName}' moved from '{prevNode}' to '{nodeName}'.")
                     End If
 
-                    DatabaseManager.UpsertVM(clusterID, vmGuid, vmName, nodeName, vmState, cpuPct, memGB, vmgen, 2)
+                    DatabaseManager.UpsertVM(clusterID, vmGuid, vmName, nodeName, vmState, cpuPct, memGB, numCPU, 2)
                 End If
             Next
         End Using

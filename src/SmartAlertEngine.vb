@@ -157,13 +157,13 @@ Public Class SmartAlertEngine
         Try
             ' Zero-size volumes are excluded here. The free-space thresholds are applied per row
             ' below, not in SQL.
-            Dim lowVolumes = DatabaseManager.ExecuteQuery(
+            Dim volumes = DatabaseManager.ExecuteQuery(
                 "SELECT VolumeName, FreeSizeGB, TotalSizeGB, FreeSpacePct, OwnerNodeName " &
                 "FROM CSVVolumes WHERE ClusterID = @c AND TotalSizeGB > 0",
                 New SqlParameter("@c", clusterID))
-            WriteLog($"CheckCSVSpace: {lowVolumes.Rows.Count} volume(s) to check")
+            WriteLog($"CheckCSVSpace: {volumes.Rows.Count} volume(s) to check")
 
-            For Each row As DataRow In lowVolumes.Rows
+            For Each row As DataRow In volumes.Rows
                 Dim vol = row("VolumeName").ToString()
                 ' NULL columns read as 0, so a missing FreeSpacePct counts as Critical.
                 Dim freeGB = CDec(If(IsDBNull(row("FreeSizeGB")), 0, row("FreeSizeGB")))
@@ -185,13 +185,13 @@ Public Class SmartAlertEngine
                 WriteLog($"CheckCSVSpace: vol={vol} freePct={freePct:F1}% severity={severity}")
                 ' Only one alert per volume is sent per 60 minutes, whatever its severity. A
                 ' Warning that worsens to Critical within the hour is therefore not sent again.
-                Dim recentAlert = CInt(If(DatabaseManager.ExecuteScalar(
+                Dim recentAlertCount = CInt(If(DatabaseManager.ExecuteScalar(
                     "SELECT COUNT(*) FROM AlertLog WHERE ClusterID = @c AND AlertType = 'CSVLowSpace' " &
                     "AND EntityName = @n AND FiredAt > DATEADD(minute, -60, GETDATE())",
                     New SqlParameter("@c", clusterID),
                     New SqlParameter("@n", vol)), 0))
 
-                If recentAlert <= 0 Then
+                If recentAlertCount <= 0 Then
                     ' Used space is derived, not read. For example, 500 GB total with 20.37 GB
                     ' free gives 479.6 GB.
                     Dim usedGB = Math.Round(totalGB - freeGB, 1)
@@ -220,14 +220,14 @@ Public Class SmartAlertEngine
                 If anomaly.Severity = "Critical" Then
                     ' AlertType is "Anomaly_" plus the anomaly type, matching the insert below.
                     ' Each type is therefore suppressed per node for 60 minutes independently.
-                    Dim recentAlert = CInt(If(DatabaseManager.ExecuteScalar(
+                    Dim recentAlertCount = CInt(If(DatabaseManager.ExecuteScalar(
                         "SELECT COUNT(*) FROM AlertLog WHERE ClusterID = @c AND AlertType = @t AND EntityName = @n " &
                         "AND FiredAt > DATEADD(minute, -60, GETDATE())",
                         New SqlParameter("@c", clusterID),
                         New SqlParameter("@t", "Anomaly_" & anomaly.AnomalyType),
                         New SqlParameter("@n", anomaly.NodeName)), 0))
 
-                    If recentAlert <= 0 Then
+                    If recentAlertCount <= 0 Then
                         Dim details = $"Node: {anomaly.NodeName}" & vbCrLf &
                                       $"Anomaly Type: {anomaly.AnomalyType}" & vbCrLf &
                                       $"Current Value: {anomaly.CurrentValue:F1}" & vbCrLf &

@@ -193,7 +193,7 @@ Public Class frmAskAI
             txtAnswer.ForeColor = ColorTranslator.FromHtml("#555B66")
             Refresh()
 
-            Dim dt = DatabaseManager.ExecuteQueryPublic(sql)
+            Dim dt = DatabaseManager.ExecuteQuery(sql)
 
             If dt.Rows.Count = 0 Then
                 txtAnswer.Text = "Query: " & sql & vbCrLf & vbCrLf & "No results found."

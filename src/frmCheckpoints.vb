@@ -64,7 +64,7 @@ Public Class frmCheckpoints
         StyleGrid()
         pnlGrid.Controls.Add(dgv)
 
-        AddHandler Load, AddressOf OnLoad
+        AddHandler Load, AddressOf frmCheckpoints_Load
         AddHandler btnRefresh.Click, Sub() LoadCheckpoints()
         AddHandler btnRestore.Click, AddressOf DoRestore
         AddHandler btnDelete.Click, AddressOf DoDelete
@@ -101,7 +101,7 @@ Public Class frmCheckpoints
         dgv.RowTemplate.Height = 36
     End Sub
 
-    Private Sub OnLoad(sender As Object, e As EventArgs)
+    Private Sub frmCheckpoints_Load(sender As Object, e As EventArgs)
         LoadCheckpoints()
     End Sub
 
@@ -129,11 +129,11 @@ Public Class frmCheckpoints
             Dim scope = GetScope()
             Using searcher As New ManagementObjectSearcher(scope,
                 New ObjectQuery("SELECT * FROM Msvm_VirtualSystemSettingData WHERE VirtualSystemType = 'Microsoft:Hyper-V:Snapshot:Realized' OR VirtualSystemType = 'Microsoft:Hyper-V:Snapshot:Recovery'"))
-                Dim cName As New DataGridViewTextBoxColumn With {.Name = "colName", .HeaderText = "Checkpoint Name", .Width = 280, .SortMode = DataGridViewColumnSortMode.NotSortable}
-                Dim cTime As New DataGridViewTextBoxColumn With {.Name = "colTime", .HeaderText = "Created", .Width = 160, .SortMode = DataGridViewColumnSortMode.NotSortable}
-                Dim [cType] As New DataGridViewTextBoxColumn With {.Name = "colType", .HeaderText = "Type", .Width = 160, .SortMode = DataGridViewColumnSortMode.NotSortable}
-                Dim cID As New DataGridViewTextBoxColumn With {.Name = "colID", .HeaderText = "ID", .Visible = False}
-                dgv.Columns.AddRange({cName, cTime, [cType], cID})
+                Dim nameCol As New DataGridViewTextBoxColumn With {.Name = "colName", .HeaderText = "Checkpoint Name", .Width = 280, .SortMode = DataGridViewColumnSortMode.NotSortable}
+                Dim timeCol As New DataGridViewTextBoxColumn With {.Name = "colTime", .HeaderText = "Created", .Width = 160, .SortMode = DataGridViewColumnSortMode.NotSortable}
+                Dim typeCol As New DataGridViewTextBoxColumn With {.Name = "colType", .HeaderText = "Type", .Width = 160, .SortMode = DataGridViewColumnSortMode.NotSortable}
+                Dim idCol As New DataGridViewTextBoxColumn With {.Name = "colID", .HeaderText = "ID", .Visible = False}
+                dgv.Columns.AddRange({nameCol, timeCol, typeCol, idCol})
                 ' Count - 2 is the Type column, because the hidden ID column is last. Type takes
                 ' up any width left over.
                 dgv.Columns(dgv.Columns.Count - 2).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -186,8 +186,8 @@ Public Class frmCheckpoints
             Dim scope = GetScope()
             ' Only the first snapshot service instance is used, because Exit For leaves after one
             ' call.
-            Using snapSvc As New ManagementObjectSearcher(scope, New ObjectQuery("SELECT * FROM Msvm_VirtualSystemSnapshotService"))
-                For Each svc As ManagementObject In snapSvc.Get()
+            Using svcSearcher As New ManagementObjectSearcher(scope, New ObjectQuery("SELECT * FROM Msvm_VirtualSystemSnapshotService"))
+                For Each svc As ManagementObject In svcSearcher.Get()
                     Dim inp = svc.GetMethodParameters("ApplySnapshot")
                     inp("Snapshot") = snapID
                     Dim r = svc.InvokeMethod("ApplySnapshot", inp, Nothing)
@@ -209,8 +209,8 @@ Public Class frmCheckpoints
         SetStatus("Deleting...", "#FF4444") : Refresh()
         Try
             Dim scope = GetScope()
-            Using snapSvc As New ManagementObjectSearcher(scope, New ObjectQuery("SELECT * FROM Msvm_VirtualSystemSnapshotService"))
-                For Each svc As ManagementObject In snapSvc.Get()
+            Using svcSearcher As New ManagementObjectSearcher(scope, New ObjectQuery("SELECT * FROM Msvm_VirtualSystemSnapshotService"))
+                For Each svc As ManagementObject In svcSearcher.Get()
                     Dim inp = svc.GetMethodParameters("DestroySnapshot")
                     inp("AffectedSnapshot") = snapID
                     Dim r = svc.InvokeMethod("DestroySnapshot", inp, Nothing)

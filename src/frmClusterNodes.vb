@@ -214,7 +214,7 @@ Public Class frmClusterNodes
 
         BuildGridColumns()
         AddHandler _nodeGrid.CellPainting, AddressOf NodeGrid_CellPainting
-        AddHandler _nodeGrid.CellDoubleClick, AddressOf NodeGrid_DoubleClick
+        AddHandler _nodeGrid.CellDoubleClick, AddressOf NodeGrid_CellDoubleClick
         ' A right-click selects its row, so the context menu acts on the row clicked.
         AddHandler _nodeGrid.CellMouseDown, Sub(s, ev)
                                                 If ev.Button = MouseButtons.Right AndAlso ev.RowIndex >= 0 Then
@@ -479,13 +479,12 @@ Public Class frmClusterNodes
                 e.Handled = True
 
             Case "colStatus"
-                Dim sc = GetStateColor(nd.State)
-                Dim stateText = nd.State
-                Using textBrush As New SolidBrush(sc), f As New Font("Segoe UI", 8.5, FontStyle.Bold), fmt As New StringFormat() With {
+                Dim stateColor = GetStateColor(nd.State)
+                Using textBrush As New SolidBrush(stateColor), f As New Font("Segoe UI", 8.5, FontStyle.Bold), fmt As New StringFormat() With {
                         .Alignment = StringAlignment.Near,
                         .LineAlignment = StringAlignment.Center
                     }
-                    g.DrawString(stateText, f, textBrush,
+                    g.DrawString(nd.State, f, textBrush,
                         New RectangleF(e.CellBounds.X + 8, e.CellBounds.Y,
                                        e.CellBounds.Width - 8, e.CellBounds.Height), fmt)
                 End Using
@@ -511,15 +510,15 @@ Public Class frmClusterNodes
                 .LineAlignment = StringAlignment.Near
             }
             g.DrawString(text, f, br,
-                New RectangleF(CInt(barX), bounds.Top + 8, CInt(barW), 20), fmt)
+                New RectangleF(barX, bounds.Top + 8, barW, 20), fmt)
         End Using
 
         Using br As New SolidBrush(ColorTranslator.FromHtml("#2A2E38"))
-            g.FillRectangle(br, CInt(barX), barY, CInt(barW), barH)
+            g.FillRectangle(br, barX, barY, barW, barH)
         End Using
         If fillW > 0 Then
             Using br As New SolidBrush(barColor)
-                g.FillRectangle(br, CInt(barX), barY, fillW, barH)
+                g.FillRectangle(br, barX, barY, fillW, barH)
             End Using
         End If
     End Sub
@@ -614,7 +613,7 @@ Public Class frmClusterNodes
         End Select
     End Sub
 
-    Private Sub NodeGrid_DoubleClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
+    Private Sub NodeGrid_CellDoubleClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
         ' Header double-clicks have RowIndex -1.
         If e.RowIndex < 0 Then Return
         ShowNodeDetails(_nodeGrid.Rows(e.RowIndex).Cells("colName").Value?.ToString())
@@ -745,7 +744,7 @@ Public Class frmClusterNodes
         If _selectedClusterID > 0 Then Return _selectedClusterID
         Dim val = DatabaseManager.ExecuteScalar(
             "SELECT TOP 1 ClusterID FROM Nodes WHERE NodeName = @n",
-            New SqlParameter() {New SqlParameter("@n", nodeName)})
+            New SqlParameter("@n", nodeName))
         Return If(val Is Nothing OrElse IsDBNull(val), 0, CInt(val))
     End Function
 
@@ -755,7 +754,7 @@ Public Class frmClusterNodes
         If clusterID = 0 Then Return ""
         Dim val = DatabaseManager.ExecuteScalar(
             "SELECT ClusterFQDN FROM Clusters WHERE ClusterID = @id",
-            New SqlParameter() {New SqlParameter("@id", clusterID)})
+            New SqlParameter("@id", clusterID))
         Return If(val Is Nothing OrElse IsDBNull(val), "", val.ToString())
     End Function
 

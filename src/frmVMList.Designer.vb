@@ -20,7 +20,7 @@ Partial Class frmVMList
 
         Me.pnlTop = New Panel()
         Me.lblTitle = New Label()
-        Me.lblCLLabel = New Label()
+        Me.lblClusterLabel = New Label()
         Me.cboCluster = New ComboBox()
         Me.lblNodeLabel = New Label()
         Me.cboNode = New ComboBox()
@@ -76,7 +76,7 @@ Partial Class frmVMList
         Me.pnlTop.Controls.Add(Me.cboNode)
         Me.pnlTop.Controls.Add(Me.lblNodeLabel)
         Me.pnlTop.Controls.Add(Me.cboCluster)
-        Me.pnlTop.Controls.Add(Me.lblCLLabel)
+        Me.pnlTop.Controls.Add(Me.lblClusterLabel)
         Me.pnlTop.Controls.Add(Me.lblTitle)
         Me.pnlTop.Name = "pnlTop"
 
@@ -88,12 +88,12 @@ Partial Class frmVMList
         Me.lblTitle.Location = New Point(16, 15)
         Me.lblTitle.Name = "lblTitle"
 
-        ' lblCLLabel
-        Me.lblCLLabel.Text = "Cluster:"
-        Me.lblCLLabel.Font = New Font("Segoe UI", 9)
-        Me.lblCLLabel.AutoSize = True
-        Me.lblCLLabel.Location = New Point(220, 19)
-        Me.lblCLLabel.Name = "lblCLLabel"
+        ' lblClusterLabel
+        Me.lblClusterLabel.Text = "Cluster:"
+        Me.lblClusterLabel.Font = New Font("Segoe UI", 9)
+        Me.lblClusterLabel.AutoSize = True
+        Me.lblClusterLabel.Location = New Point(220, 19)
+        Me.lblClusterLabel.Name = "lblClusterLabel"
 
         ' cboCluster
         Me.cboCluster.Location = New Point(274, 15)
@@ -303,7 +303,7 @@ Partial Class frmVMList
 
     Friend WithEvents pnlTop As Panel
     Friend WithEvents lblTitle As Label
-    Friend WithEvents lblCLLabel As Label
+    Friend WithEvents lblClusterLabel As Label
     Friend WithEvents cboCluster As ComboBox
     Friend WithEvents lblNodeLabel As Label
     Friend WithEvents cboNode As ComboBox

@@ -51,7 +51,7 @@ Public Class frmVMList
         pnlTop.BackColor = ColorTranslator.FromHtml("#13151A")
         pnlActions.BackColor = ColorTranslator.FromHtml("#1A1D23")
         lblTitle.ForeColor = Color.White
-        lblCLLabel.ForeColor = ColorTranslator.FromHtml("#8B95A5")
+        lblClusterLabel.ForeColor = ColorTranslator.FromHtml("#8B95A5")
         lblNodeLabel.ForeColor = ColorTranslator.FromHtml("#8B95A5")
         lblCount.ForeColor = ColorTranslator.FromHtml("#555B66")
         lblRefreshed.ForeColor = ColorTranslator.FromHtml("#555B66")
@@ -161,13 +161,13 @@ Public Class frmVMList
             ' SQL string literal.
             Dim clusterFilter As String = If(_selectedClusterID > 0,
                                                 String.Format(" AND v.ClusterID = {0}", _selectedClusterID), "")
-            Dim nodeIt As ComboItem = TryCast(cboNode.SelectedItem, ComboItem)
+            Dim selectedNode As ComboItem = TryCast(cboNode.SelectedItem, ComboItem)
             Dim nodeFilter As String = ""
             ' Node items all carry ID 0, so the node filter goes by display name. This sentinel
             ' text must match the one added in LoadNodeCombo exactly, or "All Nodes" becomes a
             ' real filter.
-            If nodeIt IsNot Nothing AndAlso nodeIt.Name <> "— All Nodes —" Then
-                nodeFilter = String.Format(" AND v.CurrentNodeName = '{0}'", nodeIt.Name.Replace("'", "''"))
+            If selectedNode IsNot Nothing AndAlso selectedNode.Name <> "— All Nodes —" Then
+                nodeFilter = String.Format(" AND v.CurrentNodeName = '{0}'", selectedNode.Name.Replace("'", "''"))
             End If
             Dim srch As String = txtSearch.Text.Trim()
             Dim srchFilter As String = If(srch.Length > 0,
@@ -188,13 +188,13 @@ Public Class frmVMList
                 Dim vmState As String = If(IsDBNull(row("State")), "Unknown", row("State").ToString())
                 Dim cpu As Double = If(IsDBNull(row("CPUUsagePct")), 0.0, CDbl(row("CPUUsagePct")))
                 Dim mem As Double = If(IsDBNull(row("MemoryAssignedGB")), 0.0, CDbl(row("MemoryAssignedGB")))
-                Dim nds As String = If(IsDBNull(row("CurrentNodeName")), "—", row("CurrentNodeName").ToString())
+                Dim nodeName As String = If(IsDBNull(row("CurrentNodeName")), "—", row("CurrentNodeName").ToString())
                 Dim seen As String = If(IsDBNull(row("LastUpdated")), "—",
                                                 CDate(row("LastUpdated")).ToString("MM/dd HH:mm:ss"))
                 ' Values follow the column order in the designer: an empty cell for colDot first
                 ' and the VM GUID last in the hidden colGUID.
                 Dim idx As Integer = dgvVMs.Rows.Add(
-                    "", row("VMName").ToString(), vmState, nds,
+                    "", row("VMName").ToString(), vmState, nodeName,
                     String.Format("{0:F1}%", cpu), String.Format("{0:F1} GB", mem),
                     If(IsDBNull(row("NumCPU")), "—", row("NumCPU").ToString()),
                     If(IsDBNull(row("Generation")), "—", row("Generation").ToString()),
@@ -204,7 +204,7 @@ Public Class frmVMList
                 ' current filter, so it is 0 under "All Clusters"; Migrate looks up the VM's own.
                 dgvVMs.Rows(idx).Tag = New VMRowData() With {
                     .State = vmState, .CPUPct = cpu, .MemGB = mem,
-                    .NodeName = If(nds = "—", "", nds),
+                    .NodeName = If(nodeName = "—", "", nodeName),
                     .VMGUID = row("VMGUID").ToString(), .VMName = row("VMName").ToString(),
                     .ClusterID = _selectedClusterID}
             Next
@@ -262,8 +262,8 @@ Public Class frmVMList
                 Using sf As New StringFormat() With {.LineAlignment = StringAlignment.Center},
                       b As New SolidBrush(StateColor(d.State)), f As New Font("Segoe UI", 8.5, FontStyle.Bold)
                     g.DrawString(d.State, f, b,
-                                     New RectangleF(CSng(e.CellBounds.X + 8), CSng(e.CellBounds.Y),
-                                                    CSng(e.CellBounds.Width - 8), CSng(e.CellBounds.Height)), sf)
+                                     New RectangleF(e.CellBounds.X + 8, e.CellBounds.Y,
+                                                    e.CellBounds.Width - 8, e.CellBounds.Height), sf)
                 End Using
                 e.Handled = True
 
@@ -283,25 +283,25 @@ Public Class frmVMList
         End Select
     End Sub
 
-    Private Sub PaintBar(g As Graphics, b As Rectangle, pct As Double,
+    Private Sub PaintBar(g As Graphics, bounds As Rectangle, pct As Double,
                            txt As String, clr As Color)
-        Dim barY As Integer = b.Bottom - 10
-        Dim barX As Integer = b.Left + 8
-        Dim barW As Integer = b.Width - 16
+        Dim barY As Integer = bounds.Bottom - 10
+        Dim barX As Integer = bounds.Left + 8
+        Dim barW As Integer = bounds.Width - 16
         ' Filled width is the bar width times the clamped percentage; a 110-pixel cell gives barW
         ' 94, so 50 percent fills 47 pixels. A negative value gives a negative width, which the
         ' check below skips.
-        Dim barF As Integer = CInt(barW * Math.Min(pct, 100) / 100)
+        Dim fillW As Integer = CInt(barW * Math.Min(pct, 100) / 100)
         Using sf As New StringFormat() With {.LineAlignment = StringAlignment.Near},
-              tb As New SolidBrush(Color.White), f As New Font("Segoe UI", 8.5)
-            g.DrawString(txt, f, tb,
-                             New RectangleF(CSng(barX), CSng(b.Top + 8), CSng(barW), 20), sf)
+              textBrush As New SolidBrush(Color.White), f As New Font("Segoe UI", 8.5)
+            g.DrawString(txt, f, textBrush,
+                             New RectangleF(barX, bounds.Top + 8, barW, 20), sf)
         End Using
         Using bg As New SolidBrush(ColorTranslator.FromHtml("#2A2E38"))
             g.FillRectangle(bg, barX, barY, barW, 4)
         End Using
-        If barF > 0 Then
-            Using fb As New SolidBrush(clr) : g.FillRectangle(fb, barX, barY, barF, 4) : End Using
+        If fillW > 0 Then
+            Using fb As New SolidBrush(clr) : g.FillRectangle(fb, barX, barY, fillW, 4) : End Using
         End If
     End Sub
 

@@ -4,7 +4,7 @@ Partial Class frmVMMovementLog
 
     Friend WithEvents pnlTop As Panel
     Friend WithEvents lblTitle As Label
-    Friend WithEvents lblCLLabel As Label
+    Friend WithEvents lblClusterLabel As Label
     Friend WithEvents cboCluster As ComboBox
     Friend WithEvents pnlFilter As Panel
     Friend WithEvents lblFromLabel As Label
@@ -40,7 +40,7 @@ Partial Class frmVMMovementLog
         Me.components = New System.ComponentModel.Container()
         Me.pnlTop = New Panel()
         Me.lblTitle = New Label()
-        Me.lblCLLabel = New Label()
+        Me.lblClusterLabel = New Label()
         Me.cboCluster = New ComboBox()
         Me.pnlFilter = New Panel()
         Me.lblFromLabel = New Label()
@@ -72,7 +72,7 @@ Partial Class frmVMMovementLog
         Me.pnlTop.Height = 56
         Me.pnlTop.BackColor = Color.FromArgb(19, 21, 26)
         Me.pnlTop.Controls.Add(Me.cboCluster)
-        Me.pnlTop.Controls.Add(Me.lblCLLabel)
+        Me.pnlTop.Controls.Add(Me.lblClusterLabel)
         Me.pnlTop.Controls.Add(Me.lblTitle)
         Me.pnlTop.Name = "pnlTop"
         '
@@ -85,13 +85,13 @@ Partial Class frmVMMovementLog
         Me.lblTitle.Location = New Point(16, 15)
         Me.lblTitle.Name = "lblTitle"
         '
-        'lblCLLabel
+        'lblClusterLabel
         '
-        Me.lblCLLabel.Text = "Cluster:"
-        Me.lblCLLabel.Font = New Font("Segoe UI", 9)
-        Me.lblCLLabel.AutoSize = True
-        Me.lblCLLabel.Location = New Point(310, 19)
-        Me.lblCLLabel.Name = "lblCLLabel"
+        Me.lblClusterLabel.Text = "Cluster:"
+        Me.lblClusterLabel.Font = New Font("Segoe UI", 9)
+        Me.lblClusterLabel.AutoSize = True
+        Me.lblClusterLabel.Location = New Point(310, 19)
+        Me.lblClusterLabel.Name = "lblClusterLabel"
         '
         'cboCluster
         '

@@ -26,7 +26,7 @@ Public Class frmVMMovementLog
         ApplyTheme()
         If Not String.IsNullOrEmpty(_filterVMName) Then
             lblTitle.Text = $"Movement Log — {_filterVMName}"
-            lblCLLabel.Visible = False
+            lblClusterLabel.Visible = False
             cboCluster.Visible = False
         End If
         ' Each date assignment raises ValueChanged, and selecting the first cluster raises
@@ -43,7 +43,7 @@ Public Class frmVMMovementLog
         pnlTop.BackColor = Color.FromArgb(19, 21, 26)
         pnlFilter.BackColor = Color.FromArgb(26, 29, 35)
         lblTitle.ForeColor = Color.White
-        lblCLLabel.ForeColor = Color.FromArgb(139, 149, 165)
+        lblClusterLabel.ForeColor = Color.FromArgb(139, 149, 165)
         lblFromLabel.ForeColor = Color.FromArgb(139, 149, 165)
         lblToLabel.ForeColor = Color.FromArgb(139, 149, 165)
         lblCount.ForeColor = Color.FromArgb(85, 91, 102)
@@ -121,16 +121,16 @@ Public Class frmVMMovementLog
     Private Sub LoadGrid()
         Try
             ' WHERE clauses
-            Dim vmWhere = ""
+            Dim scopeWhere = ""
             If Not String.IsNullOrEmpty(_filterVMGuid) Then
                 ' The single-VM filter takes precedence: when a GUID was passed in, the cluster
                 ' combo is ignored even though it still holds items. Single quotes are doubled so
                 ' the value stays inside the SQL literal.
-                vmWhere = $"AND VMGUID = '{_filterVMGuid.Replace("'", "''")}'"
+                scopeWhere = $"AND VMGUID = '{_filterVMGuid.Replace("'", "''")}'"
             Else
                 Dim sel = TryCast(cboCluster.SelectedItem, ComboItem)
                 If sel IsNot Nothing AndAlso sel.ID > 0 Then
-                    vmWhere = $"AND ClusterID = {sel.ID}"
+                    scopeWhere = $"AND ClusterID = {sel.ID}"
                 End If
             End If
 
@@ -142,7 +142,7 @@ Public Class frmVMMovementLog
             ' today-30 and To = today+1, the range spans 32 days. TOP 2000 with DESC keeps only
             ' the newest 2000 moves.
             Dim sql = "SELECT TOP 2000 MovementID, VMName, SourceNodeName, DestNodeName, MovementType, DetectedAt, Notes " &
-                   "FROM VMMovementLog WHERE 1=1 " & vmWhere & srchWhere &
+                   "FROM VMMovementLog WHERE 1=1 " & scopeWhere & srchWhere &
                    $" AND CAST(DetectedAt AS DATE) >= '{dtpFrom.Value:yyyy-MM-dd}'" &
                    $" AND CAST(DetectedAt AS DATE) <= '{dtpTo.Value:yyyy-MM-dd}'" &
                    " ORDER BY DetectedAt DESC"

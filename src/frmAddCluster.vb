@@ -112,7 +112,7 @@ Public Class frmAddCluster
             Try
                 ' Runs only when the cluster namespace failed. It checks plain WMI reachability on
                 ' the same host.
-                Dim scope2 As New System.Management.ManagementScope(
+                Dim cimScope As New System.Management.ManagementScope(
                     "\\" & target & "\root\cimv2",
                     New ConnectionOptions() With {
                         .Impersonation = ImpersonationLevel.Impersonate,
@@ -120,9 +120,9 @@ Public Class frmAddCluster
                         .EnablePrivileges = True,
                         .Timeout = TimeSpan.FromSeconds(30)
                     })
-                scope2.Connect()
-                Using s2 As New ManagementObjectSearcher(scope2, New ObjectQuery("SELECT Name FROM Win32_ComputerSystem"))
-                    For Each obj2 As ManagementObject In s2.Get()
+                cimScope.Connect()
+                Using cimSearcher As New ManagementObjectSearcher(cimScope, New ObjectQuery("SELECT Name FROM Win32_ComputerSystem"))
+                    For Each computer As ManagementObject In cimSearcher.Get()
                         success = True
                         ' The exception text is cut to at most 40 characters so the status stays
                         ' short. Math.Min keeps Substring from throwing on shorter messages; a

@@ -49,13 +49,10 @@ Public Class frmAlerts
         lblSeverityLabel.ForeColor = ColorTranslator.FromHtml("#8B95A5")
         lblSummary.ForeColor = ColorTranslator.FromHtml("#8B95A5")
 
-        For Each ctrl As Control In {cboCluster, cboSeverity}
-            Dim cbo = TryCast(ctrl, ComboBox)
-            If cbo IsNot Nothing Then
-                cbo.BackColor = ColorTranslator.FromHtml("#22262F")
-                cbo.ForeColor = Color.White
-                cbo.FlatStyle = FlatStyle.Flat
-            End If
+        For Each cbo As ComboBox In {cboCluster, cboSeverity}
+            cbo.BackColor = ColorTranslator.FromHtml("#22262F")
+            cbo.ForeColor = Color.White
+            cbo.FlatStyle = FlatStyle.Flat
         Next
 
         chkUnresolved.ForeColor = ColorTranslator.FromHtml("#8B95A5")

@@ -230,8 +230,8 @@ Public Class frmClusters
                 Try
                     ' Polls every cluster, not only the new one. Failures are ignored, so the add
                     ' still stands and the grid reloads either way.
-                    Dim e2 As New PollingEngine()
-                    e2.PollAllClusters()
+                    Dim engine As New PollingEngine()
+                    engine.PollAllClusters()
                 Catch : End Try
                 LoadGrid()
             End If
@@ -263,10 +263,10 @@ Public Class frmClusters
         lblCount.Text = $"Polling '{data.ClusterName}'..."
         Me.Refresh()
         Try
-            Dim e2 As New PollingEngine()
+            Dim engine As New PollingEngine()
             ' Polls all clusters. The selected cluster only names the progress and result
             ' messages.
-            e2.PollAllClusters()
+            engine.PollAllClusters()
             LoadGrid()
             MsgBox($"Poll complete for '{data.ClusterName}'.", MsgBoxStyle.Information, "Hyper-V This!")
         Catch ex As Exception

@@ -47,8 +47,7 @@ Public Class frmMain
             Dim iconPath As String =
                 System.IO.Path.Combine(Application.StartupPath, "HyperVThis.ico")
             If System.IO.File.Exists(iconPath) Then
-                Dim appIcon As New Icon(iconPath)
-                Me.Icon = appIcon
+                Me.Icon = New Icon(iconPath)
                 ' Same handle-recreating toggle, so the taskbar picks up the new icon.
                 ShowInTaskbar = False
                 ShowInTaskbar = True
@@ -104,7 +103,7 @@ Public Class frmMain
 
     Private Sub LoadPollInterval()
         Dim val As String = DatabaseManager.GetSetting("PollIntervalSeconds")
-        Dim secs As Integer = 30
+        Dim secs As Integer
         ' A missing or unparsable setting leaves the current interval unchanged, which is 30000 ms
         ' on first load. For example, "45" gives 45000 ms.
         If Integer.TryParse(val, secs) Then _pollIntervalMs = secs * 1000

@@ -132,9 +132,9 @@ Partial Public Class frmDashboard
 
         ' The array order is the display order, left to right, wrapping when the row runs out
         ' of width.
-        For Each dt In {_tileVMRunning, _tileVMStopped, _tileNodes,
+        For Each tile In {_tileVMRunning, _tileVMStopped, _tileNodes,
                         _tileAlerts, _tileCSVWarn, _tileMovements}
-            _tilePanel.Controls.Add(dt)
+            _tilePanel.Controls.Add(tile)
         Next
 
         Dim lblAnomalySection As New Label With {
@@ -227,11 +227,11 @@ Partial Public Class frmDashboard
         bottomRow.Controls.Add(alertsPanel, 0, 0)
         bottomRow.Controls.Add(mvtPanel, 1, 0)
 
-        Dim sp1 As New Label With {.Height = 12, .AutoSize = False, .Dock = DockStyle.None,
+        Dim spacerAfterTiles As New Label With {.Height = 12, .AutoSize = False, .Dock = DockStyle.None,
     .BackColor = Color.Transparent}
-        Dim sp2 As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
+        Dim spacerAfterAnomalies As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
     .BackColor = Color.Transparent}
-        Dim sp3 As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
+        Dim spacerAfterNodeHealth As New Label With {.Height = 16, .AutoSize = False, .Dock = DockStyle.None,
     .BackColor = Color.Transparent}
 
         Dim content As New FlowLayoutPanel With {
@@ -247,13 +247,13 @@ Partial Public Class frmDashboard
         }
 
         content.Controls.Add(_tilePanel)
-        content.Controls.Add(sp1)
+        content.Controls.Add(spacerAfterTiles)
         content.Controls.Add(lblAnomalySection)
         content.Controls.Add(_anomalyPanel)
-        content.Controls.Add(sp2)
+        content.Controls.Add(spacerAfterAnomalies)
         content.Controls.Add(lblNodeHealth)
         content.Controls.Add(_nodeHealthPanel)
-        content.Controls.Add(sp3)
+        content.Controls.Add(spacerAfterNodeHealth)
         content.Controls.Add(bottomRow)
 
         scrollArea.Controls.Add(content)
@@ -446,9 +446,8 @@ Partial Public Class frmDashboard
         .BackColor = severityColor
     }
 
-        Dim icon As String = GetAnomalyIcon(a.AnomalyType)
         Dim lblIcon As New Label With {
-        .Text = icon, .Font = New Font("Segoe UI", 11),
+        .Text = GetAnomalyIcon(a.AnomalyType), .Font = New Font("Segoe UI", 11),
         .ForeColor = severityColor, .AutoSize = True, .Location = New Point(14, 13)
     }
 
@@ -457,9 +456,8 @@ Partial Public Class frmDashboard
         .ForeColor = Color.White, .AutoSize = True, .Location = New Point(52, 8)
     }
 
-        Dim sevLabel = a.Severity.ToUpper()
         Dim lblSev As New Label With {
-        .Text = sevLabel, .Font = New Font("Segoe UI", 7.5, FontStyle.Bold),
+        .Text = a.Severity.ToUpper(), .Font = New Font("Segoe UI", 7.5, FontStyle.Bold),
         .ForeColor = severityColor, .AutoSize = True, .Location = New Point(52, 28)
     }
 

@@ -14,7 +14,7 @@ Public Class frmRCA
     Private _findingsPanel As Panel
     Private _detailPanel As Panel
     Private _currentFindings As List(Of RCAFinding)
-    Private _lblNoFindings As Label
+    Private _lblFindingsStatus As Label
 
     ' ── Types for combo ───────────────────────────────────────────────────────────
     Private Class ClusterItem
@@ -178,7 +178,7 @@ Public Class frmRCA
         }
 
         ' No findings message
-        _lblNoFindings = New Label() With {
+        _lblFindingsStatus = New Label() With {
             .Text = "✔  No recent events to analyse." & vbCrLf & vbCrLf &
                     "Findings appear here after VM migrations," & vbCrLf &
                     "node events, or anomalies are detected.",
@@ -187,7 +187,7 @@ Public Class frmRCA
             .Location = New Point(16, 16),
             .AutoSize = True
         }
-        _findingsPanel.Controls.Add(_lblNoFindings)
+        _findingsPanel.Controls.Add(_lblFindingsStatus)
 
         ' Keep findings panel sized correctly on resize
         AddHandler leftPanel.Resize, Sub(s, e2)
@@ -275,14 +275,14 @@ Public Class frmRCA
         _findingsPanel.Controls.ClearAndDispose()
 
         ' Show analysing indicator
-        _lblNoFindings = New Label() With {
+        _lblFindingsStatus = New Label() With {
             .Text = "Analysing...",
             .Font = New Font("Segoe UI", 9),
             .ForeColor = ColorTranslator.FromHtml("#00D4FF"),
             .Location = New Point(16, 16),
             .AutoSize = True
         }
-        _findingsPanel.Controls.Add(_lblNoFindings)
+        _findingsPanel.Controls.Add(_lblFindingsStatus)
         ' Forces a synchronous repaint so "Analysing..." is visible before the analysis below
         ' blocks the UI thread.
         Me.Refresh()
@@ -425,9 +425,6 @@ Public Class frmRCA
         card.Controls.AddRange(New Control() {accent, lblIcon, lblHeadline,
                                                lblScenario, lblTime, lblConf})
 
-        ' The click lambdas below close over this local.
-        Dim capturedFinding = finding
-
         ' Acknowledge button
         Dim btnAck As New Button() With {
             .Text = "✓",
@@ -438,7 +435,7 @@ Public Class frmRCA
             .ForeColor = ColorTranslator.FromHtml("#00CC66"),
             .Font = New Font("Segoe UI", 9, FontStyle.Bold),
             .Cursor = Cursors.Hand,
-            .Tag = capturedFinding
+            .Tag = finding
         }
         btnAck.FlatAppearance.BorderColor = ColorTranslator.FromHtml("#2A2E38")
         btnAck.FlatAppearance.MouseOverBackColor = ColorTranslator.FromHtml("#0A2010")
@@ -458,10 +455,10 @@ Public Class frmRCA
         card.Controls.Add(btnAck)
 
         ' Click to show detail
-        AddHandler card.Click, Sub(s, e) ShowDetail(capturedFinding)
+        AddHandler card.Click, Sub(s, e) ShowDetail(finding)
         ' Every control on the card but the acknowledge button opens the detail view when clicked.
         For Each ctrl As Control In card.Controls
-            If ctrl IsNot btnAck Then AddHandler ctrl.Click, Sub(s, e) ShowDetail(capturedFinding)
+            If ctrl IsNot btnAck Then AddHandler ctrl.Click, Sub(s, e) ShowDetail(finding)
         Next
 
         ' Hover effect
@@ -616,7 +613,7 @@ Public Class frmRCA
                     .BackColor = dotColor
                 }
 
-                Dim lblTime2 As New Label() With {
+                Dim lblEntryTime As New Label() With {
                     .Text = entry.EntryTime.ToString("HH:mm:ss"),
                     .Font = New Font("DM Mono", 8),
                     .ForeColor = ColorTranslator.FromHtml("#555B66"),
@@ -642,7 +639,7 @@ Public Class frmRCA
                     .MaximumSize = New Size(entryPanel.Width - 40, 0)
                 }
 
-                entryPanel.Controls.AddRange(New Control() {dot, lblTime2, lblType, lblDesc})
+                entryPanel.Controls.AddRange(New Control() {dot, lblEntryTime, lblType, lblDesc})
                 ' The entry height follows the wrapped description, plus 10 px below it.
                 entryPanel.Height = lblDesc.Top + lblDesc.Height + 10
                 _detailPanel.Controls.Add(entryPanel)

@@ -316,7 +316,7 @@ Public Class frmReports
             pd.DefaultPageSettings.Landscape = True
             pd.DefaultPageSettings.Margins = New Margins(40, 40, 40, 40)
 
-            AddHandler pd.PrintPage, Sub(sender2, e)
+            AddHandler pd.PrintPage, Sub(sender, e)
                 Dim g As Graphics = e.Graphics
                 Dim y As Integer = e.MarginBounds.Top
                 Dim x As Integer = e.MarginBounds.Left
@@ -326,10 +326,10 @@ Public Class frmReports
                 Dim hdrFont As New Font("Segoe UI", 8, FontStyle.Bold)
                 Dim cellFont As New Font("Segoe UI", 7)
                 Dim metaFont As New Font("Segoe UI", 7)
-                Dim hdrBrush As New SolidBrush(Color.Black)
+                Dim cellTextBrush As New SolidBrush(Color.Black)
                 Dim hdrFill As New SolidBrush(Color.FromArgb(40, 40, 60))
                 Dim rowFill As New SolidBrush(Color.FromArgb(245, 245, 250))
-                Dim cellBrush As New SolidBrush(Color.White)
+                Dim hdrTextBrush As New SolidBrush(Color.White)
                 Dim rowHeight As Integer = 18
                 Dim headerHeight As Integer = 22
 
@@ -345,7 +345,7 @@ Public Class frmReports
 
                 g.FillRectangle(hdrFill, x, y, w, headerHeight)
                 For c As Integer = 0 To totalCols - 1
-                    g.DrawString(_currentData.Columns(c).ColumnName, hdrFont, cellBrush,
+                    g.DrawString(_currentData.Columns(c).ColumnName, hdrFont, hdrTextBrush,
                                  New RectangleF(cx + 2, y + 4, colW - 4, headerHeight),
                                  New StringFormat() With {.Trimming = StringTrimming.EllipsisCharacter})
                     cx += colW
@@ -366,7 +366,7 @@ Public Class frmReports
                     cx = x
                     For c As Integer = 0 To totalCols - 1
                         Dim cell As String = If(IsDBNull(_currentData.Rows(rowIndex)(c)), "", _currentData.Rows(rowIndex)(c).ToString())
-                        g.DrawString(cell, cellFont, hdrBrush,
+                        g.DrawString(cell, cellFont, cellTextBrush,
                                      New RectangleF(cx + 2, y + 3, colW - 4, rowHeight),
                                      New StringFormat() With {.Trimming = StringTrimming.EllipsisCharacter})
                         cx += colW
@@ -380,8 +380,8 @@ Public Class frmReports
                     e.HasMorePages = False
                 End If
                 titleFont.Dispose() : hdrFont.Dispose() : cellFont.Dispose()
-                metaFont.Dispose() : hdrBrush.Dispose() : hdrFill.Dispose()
-                rowFill.Dispose() : cellBrush.Dispose()
+                metaFont.Dispose() : cellTextBrush.Dispose() : hdrFill.Dispose()
+                rowFill.Dispose() : hdrTextBrush.Dispose()
             End Sub
 
             pd.Dispose()
@@ -451,7 +451,7 @@ Public Class frmReports
         ' texts "Yes" and "Critical". A missing column throws, and the catch in RunReport reports
         ' it.
         Dim acked As Integer = _currentData.Rows.Cast(Of DataRow)().Count(Function(r) r("Acknowledged").ToString() = "Yes")
-        Dim highConf As Integer = _currentData.Rows.Cast(Of DataRow)().Count(Function(r) r("Severity").ToString() = "Critical")
+        Dim criticalCount As Integer = _currentData.Rows.Cast(Of DataRow)().Count(Function(r) r("Severity").ToString() = "Critical")
         ' The entity with the most findings wins. The sort is stable, so a tie goes to the entity
         ' that appears first in the rows. Entities A, B, A give "A (2x)".
         Dim topFinding = _currentData.Rows.Cast(Of DataRow)() _
@@ -461,7 +461,7 @@ Public Class frmReports
                                   topFinding.Key & " (" & topFinding.Count() & "x)", "—")
         Dim stats As New List(Of (String, String, String)) From {
             ("Total Findings", total.ToString(), "#00D4FF"),
-            ("Critical", highConf.ToString(), "#FF4444"),
+            ("Critical", criticalCount.ToString(), "#FF4444"),
             ("Acknowledged", acked.ToString(), "#00CC66"),
             ("Most Affected", topStr, "#FFB300")
         }
@@ -505,38 +505,38 @@ Public Class frmReports
         Try
             Dim row As DataRow = DirectCast(dgv.SelectedRows(0).DataBoundItem, DataRowView).Row
             pnlRCADetail.Controls.ClearAndDispose()
-            Dim lbl1 As New Label()
-            lbl1.Text = row("Headline").ToString()
-            lbl1.Font = New Font("Segoe UI", 10, FontStyle.Bold)
-            lbl1.ForeColor = Color.White : lbl1.AutoSize = True : lbl1.Location = New Point(12, 10)
+            Dim lblHeadline As New Label()
+            lblHeadline.Text = row("Headline").ToString()
+            lblHeadline.Font = New Font("Segoe UI", 10, FontStyle.Bold)
+            lblHeadline.ForeColor = Color.White : lblHeadline.AutoSize = True : lblHeadline.Location = New Point(12, 10)
             ' A maximum width with a height of 0 lets the auto-sized label wrap at the panel width
             ' and grow downward.
-            lbl1.MaximumSize = New Size(pnlRCADetail.Width - 24, 0)
-            pnlRCADetail.Controls.Add(lbl1)
-            Dim lbl2 As New Label()
+            lblHeadline.MaximumSize = New Size(pnlRCADetail.Width - 24, 0)
+            pnlRCADetail.Controls.Add(lblHeadline)
+            Dim lblMeta As New Label()
             Dim confStr As String = If(IsDBNull(row("Confidence")), "", row("Confidence").ToString())
             Dim sevStr As String = If(IsDBNull(row("Severity")), "", row("Severity").ToString())
             ' "Event Time" must hold a date. Unlike the other fields it is not checked for DBNull,
             ' so CDate throws on a null.
-            lbl2.Text = $"Confidence: {confStr}   ·   Severity: {sevStr}   ·   {CDate(row("Event Time")):yyyy-MM-dd HH:mm}"
-            lbl2.Font = New Font("Segoe UI", 8)
-            lbl2.ForeColor = ColorTranslator.FromHtml("#8B95A5") : lbl2.AutoSize = True
+            lblMeta.Text = $"Confidence: {confStr}   ·   Severity: {sevStr}   ·   {CDate(row("Event Time")):yyyy-MM-dd HH:mm}"
+            lblMeta.Font = New Font("Segoe UI", 8)
+            lblMeta.ForeColor = ColorTranslator.FromHtml("#8B95A5") : lblMeta.AutoSize = True
             ' Each label is placed under the one before it, using that label's height. This way a
             ' headline that wraps two lines pushes the rest down.
-            lbl2.Location = New Point(12, lbl1.Top + lbl1.Height + 4)
-            pnlRCADetail.Controls.Add(lbl2)
+            lblMeta.Location = New Point(12, lblHeadline.Top + lblHeadline.Height + 4)
+            pnlRCADetail.Controls.Add(lblMeta)
             Dim pnlSep As New Panel()
             pnlSep.Height = 1 : pnlSep.Width = pnlRCADetail.Width - 24
-            pnlSep.Location = New Point(12, lbl2.Top + lbl2.Height + 6)
+            pnlSep.Location = New Point(12, lblMeta.Top + lblMeta.Height + 6)
             pnlSep.BackColor = ColorTranslator.FromHtml("#2A2E38")
             pnlRCADetail.Controls.Add(pnlSep)
-            Dim lbl3 As New Label()
-            lbl3.Text = If(IsDBNull(row("Probable Cause")), "", row("Probable Cause").ToString())
-            lbl3.Font = New Font("Segoe UI", 9) : lbl3.ForeColor = ColorTranslator.FromHtml("#F0F2F5")
-            lbl3.Location = New Point(12, pnlSep.Top + pnlSep.Height + 8)
-            lbl3.Width = pnlRCADetail.Width - 24 : lbl3.AutoSize = True
-            lbl3.MaximumSize = New Size(pnlRCADetail.Width - 24, 0)
-            pnlRCADetail.Controls.Add(lbl3)
+            Dim lblCause As New Label()
+            lblCause.Text = If(IsDBNull(row("Probable Cause")), "", row("Probable Cause").ToString())
+            lblCause.Font = New Font("Segoe UI", 9) : lblCause.ForeColor = ColorTranslator.FromHtml("#F0F2F5")
+            lblCause.Location = New Point(12, pnlSep.Top + pnlSep.Height + 8)
+            lblCause.Width = pnlRCADetail.Width - 24 : lblCause.AutoSize = True
+            lblCause.MaximumSize = New Size(pnlRCADetail.Width - 24, 0)
+            pnlRCADetail.Controls.Add(lblCause)
         Catch
         End Try
     End Sub

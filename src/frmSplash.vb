@@ -185,29 +185,29 @@ Public Class frmSplash
         Using iconBorder = New Pen(ColorTranslator.FromHtml("#00D4FF"), 1.5F)
             g.DrawEllipse(iconBorder, 32, iconY - 8, 56, 56)
         End Using
-        Using iconFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")),
+        Using iconBrush = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")),
               f = New Font("Segoe UI", 16, FontStyle.Bold),
               sf = New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-            g.DrawString("HV", f, iconFont,
+            g.DrawString("HV", f, iconBrush,
                          New RectangleF(32, iconY - 8, 56, 56), sf)
         End Using
 
         ' ── App name ──
-        Using nameFont = New SolidBrush(Color.White), f = New Font("Segoe UI", 22, FontStyle.Bold)
-            g.DrawString("Hyper-V This!", f, nameFont, New Point(100, iconY))
+        Using nameBrush = New SolidBrush(Color.White), f = New Font("Segoe UI", 22, FontStyle.Bold)
+            g.DrawString("Hyper-V This!", f, nameBrush, New Point(100, iconY))
         End Using
 
         ' ── Tagline ──
-        Using tagFont = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")), f = New Font("Segoe UI", 10)
-            g.DrawString("Hyper-V Cluster Smart Manager", f, tagFont, New Point(102, iconY + 36))
+        Using taglineBrush = New SolidBrush(ColorTranslator.FromHtml("#00D4FF")), f = New Font("Segoe UI", 10)
+            g.DrawString("Hyper-V Cluster Smart Manager", f, taglineBrush, New Point(102, iconY + 36))
         End Using
 
         ' ── Version + licence ──
         Dim version = "v1.0.0"
         ' _licence stays Nothing until step 6, so a placeholder label is shown before then.
         Dim licLabel = If(_licence IsNot Nothing, _licence.StatusDisplay, "Checking licence...")
-        Using verFont = New SolidBrush(ColorTranslator.FromHtml("#555B66")), f = New Font("Segoe UI", 8.5F)
-            g.DrawString($"{version}   |   {licLabel}", f, verFont, New Point(102, iconY + 58))
+        Using versionBrush = New SolidBrush(ColorTranslator.FromHtml("#555B66")), f = New Font("Segoe UI", 8.5F)
+            g.DrawString($"{version}   |   {licLabel}", f, versionBrush, New Point(102, iconY + 58))
         End Using
 
         ' ── Divider ──
@@ -245,16 +245,16 @@ Public Class frmSplash
         End If
 
         ' ── Status text ──
-        Using statusFont = New SolidBrush(ColorTranslator.FromHtml("#8B95A5")), f = New Font("Segoe UI", 8.5F)
-            g.DrawString(_status, f, statusFont, New Point(barX, barY + 14))
+        Using statusBrush = New SolidBrush(ColorTranslator.FromHtml("#8B95A5")), f = New Font("Segoe UI", 8.5F)
+            g.DrawString(_status, f, statusBrush, New Point(barX, barY + 14))
         End Using
 
         ' ── Copyright ──
-        Dim copy = $"© {DateTime.Now.Year} Hyper-V This!  —  clustermanager.example"
-        Using copyFont = New SolidBrush(ColorTranslator.FromHtml("#333840")),
+        Dim copyrightText = $"© {DateTime.Now.Year} Hyper-V This!  —  clustermanager.example"
+        Using copyrightBrush = New SolidBrush(ColorTranslator.FromHtml("#333840")),
               f = New Font("Segoe UI", 7.5F),
               sf = New StringFormat With {.Alignment = StringAlignment.Center}
-            g.DrawString(copy, f, copyFont,
+            g.DrawString(copyrightText, f, copyrightBrush,
                          New RectangleF(0, h - 24, w, 20), sf)
         End Using
 

@@ -38,7 +38,7 @@ Public Class DashboardTile
         labelLbl.BackColor = Color.Transparent
         Me.Controls.Add(labelLbl)
 
-        AddHandler Me.Paint, AddressOf OnPaint
+        AddHandler Me.Paint, AddressOf DashboardTile_Paint
     End Sub
 
     ''' <summary>
@@ -48,7 +48,7 @@ Public Class DashboardTile
         _valueLabel.Text = value
     End Sub
 
-    Private Sub OnPaint(sender As Object, e As PaintEventArgs)
+    Private Sub DashboardTile_Paint(sender As Object, e As PaintEventArgs)
         Dim g = e.Graphics
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Using borderPen As New Pen(ColorTranslator.FromHtml("#2A2E38"), 1)
